@@ -1,0 +1,4 @@
+Partial Public Class MainWindow
+    Inherits Infragistics.Windows.Ribbon.XamRibbonWindow
+
+End Class
