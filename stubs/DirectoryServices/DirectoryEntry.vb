@@ -82,9 +82,7 @@ Public Class DirectoryEntry
         Get
             Dim Descriptor As Byte() = Bind().ReadSecurityDescriptor(Dn)
             If Descriptor Is Nothing Then Return Nothing
-            Dim Security As New ActiveDirectorySecurity
-            Security.SetSecurityDescriptorBinaryForm(Descriptor)
-            Return Security
+            Return New ActiveDirectorySecurity(Descriptor)
         End Get
     End Property
 

@@ -354,7 +354,8 @@ Friend NotInheritable Class LdapSession
         If Value Is Nothing OrElse Value.Length = 0 Then Return Nothing
         Dim Pos As Integer = 0
         ReadTagLength(Value, Pos) ' SEQUENCE
-        Pos += ReadTagLength(Value, Pos) ' skip INTEGER
+        Dim SizeLength As Integer = ReadTagLength(Value, Pos) ' INTEGER, skipped
+        Pos += SizeLength
         Dim CookieLength As Integer = ReadTagLength(Value, Pos)
         Dim Cookie(CookieLength - 1) As Byte
         Array.Copy(Value, Pos, Cookie, 0, CookieLength)
