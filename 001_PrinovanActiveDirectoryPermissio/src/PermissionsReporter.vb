@@ -1965,9 +1965,9 @@ Public Class PermissionsReporter
                                     Dim CurrentDomain As Domain = Nothing
                                     Try
                                         If String.IsNullOrEmpty(_CurrentSettings.Username) Then
-                                            CurrentDomain = Domain.GetDomain(New DirectoryContext(DirectoryContextType.Domain, CurrentDomainDetails.DomainName))
+                                            CurrentDomain = System.DirectoryServices.ActiveDirectory.Domain.GetDomain(New DirectoryContext(DirectoryContextType.Domain, CurrentDomainDetails.DomainName))
                                         Else
-                                            CurrentDomain = Domain.GetDomain(New DirectoryContext(DirectoryContextType.Domain, CurrentDomainDetails.DomainName, _CurrentSettings.Username, _CurrentSettings.Password))
+                                            CurrentDomain = System.DirectoryServices.ActiveDirectory.Domain.GetDomain(New DirectoryContext(DirectoryContextType.Domain, CurrentDomainDetails.DomainName, _CurrentSettings.Username, _CurrentSettings.Password))
                                         End If
 
                                         CurrentDomainDetails.Flags = DomainContactType.ByDomainName

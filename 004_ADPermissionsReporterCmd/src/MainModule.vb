@@ -47,7 +47,7 @@ Module MainModule
 			' The fatal error joins the error list so it shows in the email count and Errors.csv,
 			' and results found before the failure are still exported. LdapPath is String.Empty,
 			' not Nothing, because the CSV writer calls Replace on it.
-			_ErrorList.Add(New ErrorDetails(ErrorDetails.ErrorType.General, "Fatal error during report execution: " & ex.Message, String.Empty, Now))
+			_ErrorList.Add(New ErrorDetails(ErrorDetails.ErrorType.FatalError, "Fatal error during report execution: " & ex.Message, String.Empty, Now))
 			LogMessage("Fatal error during report execution: " & ex.Message)
 		End Try
 
@@ -74,14 +74,14 @@ Module MainModule
 			Try
 
 				' ADPR XML is saved by the result set itself rather than by the exporter.
-				If _Settings.ExportFormat = ResultsExporter.ExportFileFormat.AdprXml Then
+				If _Settings.ExportFormat = ResultsExporter.ExportFileFormat.Adpr Then
 					reportResults.SaveToFile(_Settings.ExportFilePath)
 					Exit Try
 				Else
 					Select Case _Settings.ExportFormat
 						Case ResultsExporter.ExportFileFormat.Csv
 							exporter.ExportToCsv(_Settings.ExportFilePath)
-						Case ResultsExporter.ExportFileFormat.Excel_xlsx
+						Case ResultsExporter.ExportFileFormat.Excel
 							exporter.ExportToXlsx(_Settings.ExportFilePath)
 						Case ResultsExporter.ExportFileFormat.Html
 							exporter.ExportToHtmlTable(_Settings.ExportFilePath)
@@ -117,13 +117,13 @@ Module MainModule
 				reportFilePath = GetTempFilePath(ResultsExporter.GetFileExtensionFromExportFormat(_Settings.ExportFormat))
 				deleteAfterSending = True
 
-				If _Settings.ExportFormat = ResultsExporter.ExportFileFormat.AdprXml Then
+				If _Settings.ExportFormat = ResultsExporter.ExportFileFormat.Adpr Then
 					reportResults.SaveToFile(reportFilePath)
 				Else
 					Select Case _Settings.ExportFormat
 						Case ResultsExporter.ExportFileFormat.Csv
 							exporter.ExportToCsv(reportFilePath)
-						Case ResultsExporter.ExportFileFormat.Excel_xlsx
+						Case ResultsExporter.ExportFileFormat.Excel
 							exporter.ExportToXlsx(reportFilePath)
 						Case ResultsExporter.ExportFileFormat.Html
 							exporter.ExportToHtmlTable(reportFilePath)
