@@ -620,7 +620,7 @@ Public Class PermissionsReporter
             Dim TempAce As New PermissionEntry
             TempAce.Principal.SidString = ObjectSecurityInfo.GetOwner(GetType(SecurityIdentifier)).Value
 
-            LookupSidDetails(TempAce, ADObject.DistinguishedName, False, Nothing)
+            LookupSidDetails(TempAce, ADObject.DistinguishedName, False, New List(Of String))
 
             ADObject.Owner = TempAce.Principal
         Catch ex As Exception
