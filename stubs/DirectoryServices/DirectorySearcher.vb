@@ -94,6 +94,12 @@ Public Class ResultPropertyCollection
         Return _Values.ContainsKey(propertyName)
     End Function
 
+    Public ReadOnly Property PropertyNames As ICollection
+        Get
+            Return _Values.Keys
+        End Get
+    End Property
+
     Default Public ReadOnly Property Item(ByVal name As String) As ResultPropertyValueCollection
         Get
             Dim Values As Object() = Nothing
