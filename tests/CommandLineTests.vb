@@ -7,9 +7,10 @@ Public Class CommandLineTests
     ''' <summary>
     ''' Runs the command-line program as the README starts it and returns what it printed.
     ''' </summary>
-    Friend Shared Function RunProgram(ByVal Arguments As String) As String
+    Friend Shared Function RunProgram(ByVal Arguments As String, Optional ByVal TempFolder As String = Nothing) As String
         Dim Start As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ADPermissionsReporterCmd.exe") & """ " & Arguments) With {
             .UseShellExecute = False, .RedirectStandardOutput = True}
+        If TempFolder IsNot Nothing Then Start.EnvironmentVariables("TEMP") = TempFolder
         Using Program As Process = Process.Start(Start)
             Dim Output As String = Program.StandardOutput.ReadToEnd()
             Program.WaitForExit()
