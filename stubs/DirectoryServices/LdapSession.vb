@@ -62,7 +62,7 @@ End Class
 ''' are serialised.
 ''' </summary>
 Friend NotInheritable Class LdapSession
-    Private Const LdapPort As Integer = 389
+    Private Const DefaultLdapPort As Integer = 389
     Private Const ConnectTimeoutMs As Integer = 5000
     Private Const OperationTimeoutMs As Integer = 60000
     Private Const PagedResultsOid As String = "1.2.840.113556.1.4.319"
@@ -89,8 +89,15 @@ Friend NotInheritable Class LdapSession
             If Sessions.TryGetValue(Key, Existing) AndAlso Existing._Conn.Connected Then Return Existing
 
             Dim Conn As New LdapConnection
+            ' host or host:port
+            Dim HostName As String = Host
+            Dim Port As Integer = DefaultLdapPort
+            If Host.Contains(":") Then
+                HostName = Host.Substring(0, Host.LastIndexOf(":"c))
+                Port = Integer.Parse(Host.Substring(Host.LastIndexOf(":"c) + 1))
+            End If
             Try
-                Conn.Connect(ResolveReachableAddress(Host), LdapPort)
+                Conn.Connect(ResolveReachableAddress(HostName, Port), Port)
             Catch ex As LdapException
                 Throw New COMException("The server is not operational. (" & Host & ": " & ex.Message & ")", &H8007203A)
             End Try
@@ -174,7 +181,7 @@ Friend NotInheritable Class LdapSession
     End Function
 
     ''' <summary>Connects with a timeout so that an unreachable server fails instead of hanging.</summary>
-    Private Shared Function ResolveReachableAddress(ByVal Host As String) As String
+    Private Shared Function ResolveReachableAddress(ByVal Host As String, ByVal Port As Integer) As String
         Dim Addresses As IPAddress()
         Try
             Addresses = Dns.GetHostAddresses(Host)
@@ -184,7 +191,7 @@ Friend NotInheritable Class LdapSession
         For Each Address As IPAddress In Addresses.OrderBy(Function(a) If(a.AddressFamily = AddressFamily.InterNetwork, 0, 1))
             Using Client As New TcpClient(Address.AddressFamily)
                 Try
-                    Dim Pending As IAsyncResult = Client.BeginConnect(Address, LdapPort, Nothing, Nothing)
+                    Dim Pending As IAsyncResult = Client.BeginConnect(Address, Port, Nothing, Nothing)
                     If Pending.AsyncWaitHandle.WaitOne(ConnectTimeoutMs) AndAlso Client.Connected Then
                         Client.EndConnect(Pending)
                         Return Address.ToString
@@ -285,7 +292,7 @@ Friend NotInheritable Class LdapSession
         Dim Result As New Dictionary(Of String, Object())(StringComparer.OrdinalIgnoreCase)
         For Each Attr As LdapAttribute In Entry.getAttributeSet
             Dim Syntax As String = Nothing
-            Info.Syntaxes.TryGetValue(Attr.Name, Syntax)
+            Info.Syntaxes.TryGetValue(Attr.Name.Split(";"c)(0), Syntax)
             Result(Attr.Name) = Attr.ByteValueArray.Select(Function(v) ConvertValue(ToBytes(v), Syntax)).ToArray
         Next
         Return Result
