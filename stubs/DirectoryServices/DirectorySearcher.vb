@@ -26,7 +26,8 @@ Public Class DirectorySearcher
         Dim Session As LdapSession = _SearchRoot.Bind()
         Dim Attrs As String() = If(PropertiesToLoad.Count = 0, {"*"}, PropertiesToLoad.Cast(Of String).ToArray)
         Dim Host As String = _SearchRoot.Host
-        Return New SearchResultCollection(Session.Search(_SearchRoot.Dn, LdapConnection.SCOPE_SUB, Filter, Attrs, PageSize) _
+        Dim LdapFilter As String = If(String.IsNullOrEmpty(Filter), "(objectClass=*)", Filter)
+        Return New SearchResultCollection(Session.Search(_SearchRoot.Dn, LdapConnection.SCOPE_SUB, LdapFilter, Attrs, PageSize) _
             .Select(Function(e) New SearchResult(LdapPath.Make(Host, e.DN), _SearchRoot, Session.ToProperties(e))))
     End Function
 

@@ -115,18 +115,16 @@ Friend NotInheritable Class LdapSession
 
             If Not String.IsNullOrEmpty(Username) Then
                 Try
-                    Conn.Bind(LdapConnection.Ldap_V3, Username, Password)
-                Catch ex As LdapException When ex.ResultCode = LdapException.INVALID_CREDENTIALS AndAlso Username.Contains("\") AndAlso Info.DnsName IsNot Nothing
-                    ' Samba refuses DOMAIN\user in a simple bind; the same account as user@dnsdomain.
                     Try
+                        Conn.Bind(LdapConnection.Ldap_V3, Username, Password)
+                    Catch ex As LdapException When ex.ResultCode = LdapException.INVALID_CREDENTIALS AndAlso Username.Contains("") AndAlso Info.DnsName IsNot Nothing
+                        ' For a server that refuses DOMAIN\user in a simple bind: the same account as user@dnsdomain.
                         Conn.Bind(LdapConnection.Ldap_V3, Username.Substring(Username.IndexOf("\"c) + 1) & "@" & Info.DnsName, Password)
-                    Catch ex2 As LdapException
-                        Conn.Disconnect()
-                        Throw New COMException("The user name or password is incorrect. (" & ex2.Message & ")", &H8007052E)
                     End Try
                 Catch ex As LdapException
                     Conn.Disconnect()
-                    Throw New COMException("The user name or password is incorrect. (" & ex.Message & ")", &H8007052E)
+                    If ex.ResultCode = LdapException.INVALID_CREDENTIALS Then Throw New COMException("The user name or password is incorrect. (" & ex.Message & ")", &H8007052E)
+                    Throw New COMException("The server is not operational. (" & Host & ": " & ex.Message & ")", &H8007203A)
                 End Try
             End If
 
