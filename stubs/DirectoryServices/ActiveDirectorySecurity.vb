@@ -1,6 +1,8 @@
 ' Stands in for Windows' System.DirectoryServices.ActiveDirectorySecurity and
 ' ActiveDirectoryAccessRule, built on mscorlib's DirectoryObjectSecurity / ObjectAccessRule
-' (which work under Mono). Adds what Mono's SDDL parser lacks: domain-relative SID aliases.
+' (which work under Mono). The DACL and its protection flag are read from the descriptor itself,
+' as Mono's base classes lose some of them, and SDDL aliases Mono lacks (the domain-relative
+' ones among them) are resolved before parsing.
 Imports System.Security.AccessControl
 Imports System.Security.Principal
 Imports System.Text.RegularExpressions
