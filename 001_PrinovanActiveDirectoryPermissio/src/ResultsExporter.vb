@@ -190,93 +190,7 @@ Public Class ResultsExporter
         Using fs As New FileStream(FilePath, FileMode.Create, FileAccess.ReadWrite)
             Using sw As New StreamWriter(fs, System.Text.Encoding.UTF8)
 
-                'Write the HTML top boilerplate
-                sw.WriteLine("<html>")
-                sw.WriteLine("<head>")
-                sw.WriteLine("<title>AD Permissions Reporter - Results Export</title>")
-
-                sw.WriteLine("<STYLE type=""text/css"">")
-
-                sw.WriteLine("h2,td,th,p{font-family:Verdana, Geneva, Tahoma, sans-serif;font-size:80%}")
-
-                sw.WriteLine("</STYLE>")
-
-                sw.WriteLine("</head>")
-                sw.WriteLine("<body>")
-
-                'check if report details specified and add if necessary
-                If Me.Settings.IncludeReportDetails = True Then
-                    sw.WriteLine("<h2 style=""font-size:100%"">AD Permissions Reporter - Results Export</h2>")
-
-                    sw.WriteLine("<p>Report run by: " & FixHtmlSpecialChars(ResultsData.RunBy) & "<br>")
-                    sw.WriteLine("Report run at: " & FixHtmlSpecialChars(ResultsData.RunAt.ToString()) & "<br>")
-
-                    sw.WriteLine("Domain: " & FixHtmlSpecialChars(ResultsData.Settings.Domain) & "<br>")
-
-                    'Now figure out report root
-                    Select Case ResultsData.Settings.RootType
-                        Case ReportSettings.ReportRootType.Custom
-                            sw.WriteLine("Reporting on: " & FixHtmlSpecialChars(ResultsData.Settings.RootDn) & "<br>")
-
-                        Case ReportSettings.ReportRootType.Domain
-                            If String.IsNullOrEmpty(ResultsData.Settings.RootDn) Then
-                                sw.WriteLine("Reporting on: Entire domain<br>")
-                            Else
-                                sw.WriteLine("Reporting on: " & FixHtmlSpecialChars(ResultsData.Settings.RootDn) & "<br>")
-                            End If
-
-                        Case ReportSettings.ReportRootType.GPO
-                            sw.WriteLine("Reporting on: Group Policy Objects<br>")
-
-                    End Select
-
-                    ' The child-exclusion line is left out for GPO reports.
-                    If ResultsData.Settings.RootType <> ReportSettings.ReportRootType.GPO Then
-
-                        If Me.ResultsData.Settings.ExcludeChildrenAfterLevel Then
-                            sw.WriteLine("Exclude child objects: Child objects more than " & Me.ResultsData.Settings.ChildLevelLimit.ToString() & " levels below the report starting point<br>")
-
-                        ElseIf Me.ResultsData.Settings.DoNotIncludeChildObjects Then
-                            sw.WriteLine("Exclude child objects: All child objects excluded<br>")
-
-                        Else
-                            sw.WriteLine("Exclude child objects: No child objects excluded<br>")
-
-                        End If
-                    End If
-
-                    If Me.ResultsData.Settings.Filter IsNot Nothing Then
-                        sw.WriteLine("Filter Name: " & FixHtmlSpecialChars(Me.ResultsData.Settings.Filter.Name) & "<br>")
-
-                        If Me.ResultsData.Settings.Filter.ObjectConditions Is Nothing OrElse Me.ResultsData.Settings.Filter.ObjectConditions.Count = 0 Then
-                            sw.WriteLine("Object Filter: No filter specified<br>")
-                        Else
-                            sw.WriteLine("Object Filter: " & FixHtmlSpecialChars(FilterDefinition.GetFullFilterDescription(Me.ResultsData.Settings.Filter.ObjectConditions)) & "<br>")
-                        End If
-
-                        If Me.ResultsData.Settings.Filter.PermissionConditions Is Nothing OrElse Me.ResultsData.Settings.Filter.PermissionConditions.Count = 0 Then
-                            sw.WriteLine("Permission Filter: No filter specified<br>")
-                        Else
-                            sw.WriteLine("Permission Filter: " & FixHtmlSpecialChars(FilterDefinition.GetFullFilterDescription(Me.ResultsData.Settings.Filter.PermissionConditions)) & "<br>")
-                        End If
-
-                    Else
-
-                        sw.WriteLine("Object Filter: No filter specified<br>")
-                        sw.WriteLine("Permission Filter: No filter specified<br>")
-
-                    End If
-
-                    ' Boolean settings are concatenated directly, so they print as True or False.
-                    sw.WriteLine("Show group members: " & Me.ResultsData.Settings.GetDirectMembers & "<br>")
-                    sw.WriteLine("Show nested group members: " & Me.ResultsData.Settings.GetNestedMembers & "<br>")
-                    sw.WriteLine("Show primary group members: " & Me.ResultsData.Settings.GetPrimaryMembers & "<br>")
-                    sw.WriteLine("Show object owners: " & Me.ResultsData.Settings.GetOwners & "<br>")
-                    sw.WriteLine("Show account display names: " & Me.ResultsData.Settings.GetDisplayNames & "<br>")
-
-                    sw.WriteLine("</p><hr>")
-
-                End If
+                WriteHtmlHeader(sw)
 
                 'MAIN CONTENT
                 sw.WriteLine("<p>")
@@ -321,6 +235,100 @@ Public Class ResultsExporter
 
     End Sub
 
+    ''' <summary>
+    ''' The page top shared by both HTML exports: the opening tags and, with IncludeReportDetails,
+    ''' the report details.
+    ''' </summary>
+    Private Sub WriteHtmlHeader(ByVal sw As StreamWriter)
+        'Write the HTML top boilerplate
+        sw.WriteLine("<html>")
+        sw.WriteLine("<head>")
+        sw.WriteLine("<title>AD Permissions Reporter - Results Export</title>")
+
+        sw.WriteLine("<STYLE type=""text/css"">")
+
+        sw.WriteLine("h2,td,th,p{font-family:Verdana, Geneva, Tahoma, sans-serif;font-size:80%}")
+
+        sw.WriteLine("</STYLE>")
+
+        sw.WriteLine("</head>")
+        sw.WriteLine("<body>")
+
+        'check if report details specified and add if necessary
+        If Me.Settings.IncludeReportDetails = True Then
+            sw.WriteLine("<h2 style=""font-size:100%"">AD Permissions Reporter - Results Export</h2>")
+
+            sw.WriteLine("<p>Report run by: " & FixHtmlSpecialChars(ResultsData.RunBy) & "<br>")
+            sw.WriteLine("Report run at: " & FixHtmlSpecialChars(ResultsData.RunAt.ToString()) & "<br>")
+
+            sw.WriteLine("Domain: " & FixHtmlSpecialChars(ResultsData.Settings.Domain) & "<br>")
+
+            'Now figure out report root
+            Select Case ResultsData.Settings.RootType
+                Case ReportSettings.ReportRootType.Custom
+                    sw.WriteLine("Reporting on: " & FixHtmlSpecialChars(ResultsData.Settings.RootDn) & "<br>")
+
+                Case ReportSettings.ReportRootType.Domain
+                    If String.IsNullOrEmpty(ResultsData.Settings.RootDn) Then
+                        sw.WriteLine("Reporting on: Entire domain<br>")
+                    Else
+                        sw.WriteLine("Reporting on: " & FixHtmlSpecialChars(ResultsData.Settings.RootDn) & "<br>")
+                    End If
+
+                Case ReportSettings.ReportRootType.GPO
+                    sw.WriteLine("Reporting on: Group Policy Objects<br>")
+
+            End Select
+
+            ' The child-exclusion line is left out for GPO reports.
+            If ResultsData.Settings.RootType <> ReportSettings.ReportRootType.GPO Then
+
+                If Me.ResultsData.Settings.ExcludeChildrenAfterLevel Then
+                    sw.WriteLine("Exclude child objects: Child objects more than " & Me.ResultsData.Settings.ChildLevelLimit.ToString() & " levels below the report starting point<br>")
+
+                ElseIf Me.ResultsData.Settings.DoNotIncludeChildObjects Then
+                    sw.WriteLine("Exclude child objects: All child objects excluded<br>")
+
+                Else
+                    sw.WriteLine("Exclude child objects: No child objects excluded<br>")
+
+                End If
+            End If
+
+            If Me.ResultsData.Settings.Filter IsNot Nothing Then
+                sw.WriteLine("Filter Name: " & FixHtmlSpecialChars(Me.ResultsData.Settings.Filter.Name) & "<br>")
+
+                If Me.ResultsData.Settings.Filter.ObjectConditions Is Nothing OrElse Me.ResultsData.Settings.Filter.ObjectConditions.Count = 0 Then
+                    sw.WriteLine("Object Filter: No filter specified<br>")
+                Else
+                    sw.WriteLine("Object Filter: " & FixHtmlSpecialChars(FilterDefinition.GetFullFilterDescription(Me.ResultsData.Settings.Filter.ObjectConditions)) & "<br>")
+                End If
+
+                If Me.ResultsData.Settings.Filter.PermissionConditions Is Nothing OrElse Me.ResultsData.Settings.Filter.PermissionConditions.Count = 0 Then
+                    sw.WriteLine("Permission Filter: No filter specified<br>")
+                Else
+                    sw.WriteLine("Permission Filter: " & FixHtmlSpecialChars(FilterDefinition.GetFullFilterDescription(Me.ResultsData.Settings.Filter.PermissionConditions)) & "<br>")
+                End If
+
+            Else
+
+                sw.WriteLine("Object Filter: No filter specified<br>")
+                sw.WriteLine("Permission Filter: No filter specified<br>")
+
+            End If
+
+            ' Boolean settings are concatenated directly, so they print as True or False.
+            sw.WriteLine("Show group members: " & Me.ResultsData.Settings.GetDirectMembers & "<br>")
+            sw.WriteLine("Show nested group members: " & Me.ResultsData.Settings.GetNestedMembers & "<br>")
+            sw.WriteLine("Show primary group members: " & Me.ResultsData.Settings.GetPrimaryMembers & "<br>")
+            sw.WriteLine("Show object owners: " & Me.ResultsData.Settings.GetOwners & "<br>")
+            sw.WriteLine("Show account display names: " & Me.ResultsData.Settings.GetDisplayNames & "<br>")
+
+            sw.WriteLine("</p><hr>")
+
+        End If
+    End Sub
+
     Private Shared Function FixHtmlSpecialChars(ByVal OriginalString As String) As String
         If String.IsNullOrEmpty(OriginalString) Then
             Return String.Empty
@@ -332,8 +340,47 @@ Public Class ResultsExporter
         Return OriginalString.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;")
     End Function
 
+    ''' <summary>
+    ''' Requires ResultsData.Results and at least one selected column. Writes the same optional
+    ''' report details as the table, then the result tree as nested lists: each object with its
+    ''' combined permission entries (group members below each entry) and its child objects.
+    ''' </summary>
     Public Sub ExportToHtmlTree(ByVal FilePath As String)
         Cancelled = False
+
+        If ResultsData Is Nothing OrElse ResultsData.Results Is Nothing Then
+            Throw New ApplicationException("No results to be exported")
+        End If
+
+        If Settings.SelectedColumns Is Nothing OrElse Settings.SelectedColumns.Count = 0 Then
+            Throw New ApplicationException("No columns selected to be exported")
+        End If
+
+        Using fs As New FileStream(FilePath, FileMode.Create, FileAccess.ReadWrite)
+            Using sw As New StreamWriter(fs, System.Text.Encoding.UTF8)
+
+                WriteHtmlHeader(sw)
+
+                sw.WriteLine("<ul>")
+
+                ResultsData.Results.Sort()
+
+                For i = 0 To ResultsData.Results.Count - 1
+                    ' As with the table, cancelling leaves the file without its closing tags.
+                    If Me.Cancelled Then
+                        Exit Sub
+                    End If
+
+                    WriteHtmlTreeRecursive(ResultsData.Results(i), sw)
+                Next
+
+                sw.WriteLine("</ul>")
+
+                sw.WriteLine("</body>")
+                sw.WriteLine("</html>")
+
+            End Using
+        End Using
 
     End Sub
 
@@ -351,8 +398,10 @@ Public Class ResultsExporter
     ''' </summary>
     Public Sub ExportToXlsx(ByVal FilePath As String)
         Cancelled = False
-        ' Resetting the counter makes each export's Members sheet start from its top row.
+        ' Resetting the counter and the group table makes each export's Members sheet start
+        ' empty from its top row.
         _LastGroupMemberRow = 0
+        _GroupLocationsByName.Clear()
 
         'index of the next row to write on the report sheet
         Dim LastRow As Integer
@@ -381,9 +430,9 @@ Public Class ResultsExporter
                 ' the two must change together.
                 TextColCountAdjust = 1
 
-                ' Details fill rows 1 to 14, so a header at row 17 leaves rows 15 and 16 blank and
-                ' data starts at row 18. Without details the header is row 0 and data starts at
-                ' row 1.
+                ' Details fill rows 1 to 15 (the child-exclusion line last, on a row of its own), so
+                ' a header at row 17 leaves row 16 blank and data starts at row 18. Without details
+                ' the header is row 0 and data starts at row 1.
                 ReportRowCount = 17
 
                 XlReportSheet.Item(1, 1).Value = "Prinovan AD Permissions Reporter Export"
@@ -415,13 +464,13 @@ Public Class ResultsExporter
 
                 If Me.ResultsData.Settings.RootType <> ReportSettings.ReportRootType.GPO Then
                     If Me.ResultsData.Settings.ExcludeChildrenAfterLevel Then
-                        XlReportSheet.Item(7, 1).Value = "Exclude child objects: Child objects more than " & Me.ResultsData.Settings.ChildLevelLimit.ToString() & " levels below the report starting point"
+                        XlReportSheet.Item(15, 1).Value = "Exclude child objects: Child objects more than " & Me.ResultsData.Settings.ChildLevelLimit.ToString() & " levels below the report starting point"
 
                     ElseIf Me.ResultsData.Settings.DoNotIncludeChildObjects Then
-                        XlReportSheet.Item(7, 1).Value = "Exclude child objects: All child objects excluded"
+                        XlReportSheet.Item(15, 1).Value = "Exclude child objects: All child objects excluded"
 
                     Else
-                        XlReportSheet.Item(7, 1).Value = "Exclude child objects: No child objects excluded"
+                        XlReportSheet.Item(15, 1).Value = "Exclude child objects: No child objects excluded"
 
                     End If
                 End If
@@ -469,6 +518,7 @@ Public Class ResultsExporter
                 XlReportSheet.MergedCells.Add(New XLCellRange(12, 12, 1, 5))
                 XlReportSheet.MergedCells.Add(New XLCellRange(13, 13, 1, 5))
                 XlReportSheet.MergedCells.Add(New XLCellRange(14, 14, 1, 5))
+                XlReportSheet.MergedCells.Add(New XLCellRange(15, 15, 1, 5))
 
             End If
 
@@ -806,6 +856,101 @@ Public Class ResultsExporter
         End If
 
     End Sub
+#End Region
+
+#Region "WriteHtmlTreeRecursive"
+    ''' <summary>
+    ''' Writes one object as a list item holding its entries, then its children. With
+    ''' PermissionsInSeparateNode the entries go under a "Permissions" item; with
+    ''' LeafObjectsInSeparateNode the common leaf children (users, groups, computers, contacts,
+    ''' service accounts) go under a "Leaf objects" item after the other children.
+    ''' </summary>
+    Private Sub WriteHtmlTreeRecursive(ByVal Root As ADObjectResult, _
+                                       ByVal Writer As StreamWriter)
+
+        Writer.WriteLine("<li>" & FixHtmlSpecialChars(Root.Name & " (" & Root.TypeDisplayText & ")") & "<ul>")
+
+        If Me.Settings.PermissionsInSeparateNode Then
+            Writer.WriteLine("<li>Permissions<ul>")
+        End If
+
+        If Root.ACL IsNot Nothing Then
+            For Each PermissionItem In GetCombinedPermissions(Root.ACL)
+                Writer.WriteLine("<li>" & GetHtmlTreeEntryText(PermissionItem, Nothing, Root) & "<ul>")
+
+                For Each Member In PermissionItem.Item1.Principal.GroupMembers
+                    Writer.WriteLine("<li>" & GetHtmlTreeEntryText(PermissionItem, Member, Root) & "</li>")
+                Next
+
+                Writer.WriteLine("</ul></li>")
+
+                If Me.Cancelled Then
+                    Exit Sub
+                End If
+            Next
+        End If
+
+        If Me.Settings.PermissionsInSeparateNode Then
+            Writer.WriteLine("</ul></li>")
+        End If
+
+        If Root.Children IsNot Nothing Then
+            Root.Children.Sort()
+
+            Dim LeafChildren As New List(Of ADObjectResult)
+
+            For Each Child In Root.Children
+                If Me.Settings.LeafObjectsInSeparateNode AndAlso Child.IsCommonLeafObject Then
+                    LeafChildren.Add(Child)
+                Else
+                    WriteHtmlTreeRecursive(Child, Writer)
+                End If
+
+                If Me.Cancelled Then
+                    Exit Sub
+                End If
+            Next
+
+            If LeafChildren.Count > 0 Then
+                Writer.WriteLine("<li>Leaf objects<ul>")
+
+                For Each Child In LeafChildren
+                    WriteHtmlTreeRecursive(Child, Writer)
+
+                    If Me.Cancelled Then
+                        Exit Sub
+                    End If
+                Next
+
+                Writer.WriteLine("</ul></li>")
+            End If
+        End If
+
+        Writer.WriteLine("</ul></li>")
+
+    End Sub
+
+    ''' <summary>
+    ''' The selected columns as "Header: value" pairs, without empty values and without the path
+    ''' and type columns, which the object's own item shows.
+    ''' </summary>
+    Private Function GetHtmlTreeEntryText(ByVal PermissionItem As Tuple(Of PermissionEntry, List(Of PermissionEntry)), _
+                                          ByVal Member As GroupMember, _
+                                          ByVal AdObject As ADObjectResult) As String
+        Dim Parts As New List(Of String)
+
+        For Each Column In Me.Settings.SelectedColumns
+            If Column <> ColumnType.ObjectPath AndAlso Column <> ColumnType.ObjectType Then
+                Dim ColText As String = GetColumnValue(PermissionItem, Member, Column, AdObject)
+
+                If Not String.IsNullOrEmpty(ColText) Then
+                    Parts.Add(GetHeaderFromType(Column) & ": " & ColText)
+                End If
+            End If
+        Next
+
+        Return FixHtmlSpecialChars(String.Join("; ", Parts))
+    End Function
 #End Region
 
 #Region "WriteCsvRecurisve"
