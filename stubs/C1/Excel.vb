@@ -46,10 +46,13 @@ Namespace C1.WPF.Excel
         Public ReadOnly Property Sheets As XLSheetCollection
 
         ''' <summary>
-        ''' Formulas are evaluated before saving, so they are written with their cached values.
+        ''' Writes OpenXml whatever the file's extension. Formulas are evaluated first, so they are
+        ''' written with their cached values.
         ''' </summary>
         Public Sub Save(ByVal fileName As String, ByVal format As FileFormat)
-            _Workbook.SaveAs(fileName, New SaveOptions With {.EvaluateFormulasBeforeSaving = True})
+            Using File As New IO.FileStream(fileName, IO.FileMode.Create)
+                _Workbook.SaveAs(File, New SaveOptions With {.EvaluateFormulasBeforeSaving = True})
+            End Using
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
