@@ -140,10 +140,7 @@ Namespace C1.WPF.Excel
         ''' <summary>
         ''' Width in twips: 15 twips to a pixel at 96 DPI, 7 pixels to a character of the default font.
         ''' </summary>
-        Public Property Width As Integer
-            Get
-                Return CInt(_Column.Width * 7 * 15)
-            End Get
+        Public WriteOnly Property Width As Integer
             Set(ByVal value As Integer)
                 _Column.Width = value / 15 / 7
             End Set
@@ -152,16 +149,12 @@ Namespace C1.WPF.Excel
 
     Public Class XLCell
         Private ReadOnly _Cell As IXLCell
-        Private _Style As XLStyle
 
         Friend Sub New(ByVal cell As IXLCell)
             _Cell = cell
         End Sub
 
-        Public Property Value As Object
-            Get
-                Return _Cell.Value.ToString()
-            End Get
+        Public WriteOnly Property Value As Object
             Set(ByVal value As Object)
                 _Cell.Value = XLCellValue.FromObject(value)
             End Set
@@ -170,10 +163,7 @@ Namespace C1.WPF.Excel
         ''' <summary>
         ''' A formula without the leading "=".
         ''' </summary>
-        Public Property Formula As String
-            Get
-                Return _Cell.FormulaA1
-            End Get
+        Public WriteOnly Property Formula As String
             Set(ByVal value As String)
                 _Cell.FormulaA1 = value
             End Set
@@ -182,12 +172,8 @@ Namespace C1.WPF.Excel
         ''' <summary>
         ''' The style's settings are copied into the cell when it is assigned.
         ''' </summary>
-        Public Property Style As XLStyle
-            Get
-                Return _Style
-            End Get
+        Public WriteOnly Property Style As XLStyle
             Set(ByVal value As XLStyle)
-                _Style = value
                 Dim CellStyle As IXLStyle = _Cell.Style
                 If value.Font IsNot Nothing Then
                     CellStyle.Font.FontName = value.Font.FontName
