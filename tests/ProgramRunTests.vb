@@ -114,7 +114,7 @@ Public Class ProgramRunTests
                     Writer.WriteLine("354 go ahead")
                     Line = Reader.ReadLine()
                     Do Until Line = "."
-                        Message.AppendLine(Line)
+                        Message.Append(Line).Append(vbCrLf)
                         Line = Reader.ReadLine()
                     Loop
                 End If
