@@ -21,7 +21,7 @@ Namespace Global.Prinovan.ActiveDirectory
         ''' <summary>
         ''' The SIDs of the group's direct members, read from its member values. Large groups
         ''' hand these out in ranges, so they are read range by range. A foreign security
-        ''' principal's name is its SID.
+        ''' principal's name is its SID. Members without a SID (contacts) are left out.
         ''' </summary>
         Public Shared Function GetGroupMembersSids(ByVal GroupEntry As DirectoryEntry) As List(Of String)
             Dim MemberDns As New List(Of String)
@@ -59,7 +59,8 @@ Namespace Global.Prinovan.ActiveDirectory
                         MemberEntry.Username = GroupEntry.Username
                         MemberEntry.Password = GroupEntry.Password
                     End If
-                    Sids.Add(New SecurityIdentifier(DirectCast(MemberEntry.Properties("objectSid").Value, Byte()), 0).Value)
+                    ' Contacts can be members too, but they hold no SID
+                    If MemberEntry.Properties.Contains("objectSid") Then Sids.Add(New SecurityIdentifier(DirectCast(MemberEntry.Properties("objectSid").Value, Byte()), 0).Value)
                 End Using
             Next
             Return Sids
