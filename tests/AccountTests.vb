@@ -45,6 +45,19 @@ Public Class AccountTests
         Return String.Join("|", Group.GroupMembers.Select(Function(m) m.MembershipType.ToString & ":" & m.Principal.DomainAndUsername).OrderBy(Function(s) s, StringComparer.OrdinalIgnoreCase))
     End Function
 
+    ''' <summary>Runs one of Samba's tools against the test domain controller as Administrator.</summary>
+    Private Shared Function AsAdministrator(ByVal Tool As String, ByVal Arguments As String, Optional ByVal Input As String = "") As String
+        Dim Start As New ProcessStartInfo(Tool, Arguments & " -H ldap://127.0.0.1 -U ""CORP\Administrator%Adm1n!Pass2026""") With {
+            .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
+        Using Tool_ As Process = Process.Start(Start)
+            Tool_.StandardInput.Write(Input)
+            Tool_.StandardInput.Close()
+            Dim Output As String = Tool_.StandardOutput.ReadToEnd()
+            Tool_.WaitForExit()
+            Return Output
+        End Using
+    End Function
+
     <Fact>
     Public Sub SalesReportNamesAccountsOwnersAndGroupMembers()
         Dim Report = RunSalesReport(SalesSettings(Children:=True))
@@ -102,6 +115,30 @@ Public Class AccountTests
         Assert.StartsWith("S-1-5-21-", Gone.PrincipalName)
         Assert.Equal(Gone.SidString, Gone.PrincipalName)
         Assert.Contains(Report.Errors, Function(e) e.Type = ErrorDetails.ErrorType.Warning AndAlso e.Details.Contains(Gone.SidString))
+    End Sub
+
+    <Fact>
+    Public Sub GroupsHoldingEachOtherAreExpandedOnce()
+        ' Two groups in OU=IT that hold each other, and an entry for the second on the first
+        Const LoopA As String = "CN=Loop A,OU=IT," & TestDomain.DomainDn, LoopB As String = "CN=Loop B,OU=IT," & TestDomain.DomainDn
+        AsAdministrator("ldbmodify", "", "dn: " & LoopA & vbLf & "changetype: add" & vbLf & "objectClass: group" & vbLf & "sAMAccountName: Loop A" & vbLf & vbLf &
+            "dn: " & LoopB & vbLf & "changetype: add" & vbLf & "objectClass: group" & vbLf & "sAMAccountName: Loop B" & vbLf & "member: " & LoopA & vbLf & vbLf &
+            "dn: " & LoopA & vbLf & "changetype: modify" & vbLf & "add: member" & vbLf & "member: " & LoopB & vbLf)
+        Try
+            Dim SidB As String = AsAdministrator("ldbsearch", "-s base -b """ & LoopB & """ objectSid").Split(CChar(vbLf)).First(Function(l) l.StartsWith("objectSid: ")).Substring(11)
+            AsAdministrator("samba-tool", "dsacl set --objectdn=""" & LoopA & """ --sddl=""(A;;RP;;;" & SidB & ")""")
+            Dim Settings As ReportSettings = SalesSettings()
+            Settings.RootDn = LoopA
+
+            Dim B As PrincipalDetails = Principal(RunSalesReport(Settings, Cached:=False).Root, "CORP\Loop B")
+            Assert.Equal("Direct:CORP\Loop A", Members(B))
+            ' Met again under Loop A, Loop B is named but not expanded a second time
+            Dim BAgain As PrincipalDetails = B.GroupMembers.Single.Principal.GroupMembers.Single.Principal
+            Assert.Equal(B.SidString, BAgain.SidString)
+            Assert.Empty(BAgain.GroupMembers)
+        Finally
+            AsAdministrator("ldbdel", """" & LoopA & """ """ & LoopB & """")
+        End Try
     End Sub
 
     <Theory>
