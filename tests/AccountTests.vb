@@ -49,11 +49,11 @@ Public Class AccountTests
     Private Shared Function AsAdministrator(ByVal Tool As String, ByVal Arguments As String, Optional ByVal Input As String = "") As String
         Dim Start As New ProcessStartInfo(Tool, Arguments & " -H ldap://127.0.0.1 -U ""CORP\Administrator%Adm1n!Pass2026""") With {
             .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
-        Using Tool_ As Process = Process.Start(Start)
-            Tool_.StandardInput.Write(Input)
-            Tool_.StandardInput.Close()
-            Dim Output As String = Tool_.StandardOutput.ReadToEnd()
-            Tool_.WaitForExit()
+        Using Running As Process = Process.Start(Start)
+            Running.StandardInput.Write(Input)
+            Running.StandardInput.Close()
+            Dim Output As String = Running.StandardOutput.ReadToEnd()
+            Running.WaitForExit()
             Return Output
         End Using
     End Function
