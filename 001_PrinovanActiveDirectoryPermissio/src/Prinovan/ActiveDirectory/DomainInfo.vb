@@ -36,6 +36,11 @@ Namespace Global.Prinovan.ActiveDirectory
         End Enum
 
         ''' <summary>
+        ''' The domain's DNS name.
+        ''' </summary>
+        Public Property Name As String
+
+        ''' <summary>
         ''' The text shown for a type, e.g. OrganizationalUnit gives "Organizational unit".
         ''' </summary>
         Public Shared Function GetFriendlyObjectTypeText(ByVal ObjectType As AdObjectType) As String
@@ -69,6 +74,52 @@ Namespace Global.Prinovan.ActiveDirectory
                 End If
                 Return HostName
             End Using
+        End Function
+
+        ''' <summary>
+        ''' The DNS domain this computer is a member of, or else the logged-on user's domain.
+        ''' Throws when neither is known.
+        ''' </summary>
+        Public Shared Function GetLocalDomainName() As String
+            Dim DomainName As String = System.Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().DomainName
+            If String.IsNullOrEmpty(DomainName) Then DomainName = Environment.GetEnvironmentVariable("USERDNSDOMAIN")
+            If String.IsNullOrEmpty(DomainName) Then Throw New ApplicationException("This computer is not a member of a domain")
+            Return DomainName
+        End Function
+
+        ''' <summary>
+        ''' The local domain followed by the other domains of its forest, which the forest's
+        ''' partitions container lists. If the directory cannot be read, only the local domain
+        ''' is returned.
+        ''' </summary>
+        Public Shared Function GetAllAvailableDomains() As List(Of DomainInfo)
+            Dim LocalDomain As String = GetLocalDomainName()
+            Dim Domains As New List(Of DomainInfo) From {New DomainInfo With {.Name = LocalDomain}}
+            Try
+                Dim Server As String = GetSingleDomainController(LocalDomain, Nothing, Nothing)
+                Dim ConfigDn As String
+                Using RootDse As New DirectoryEntry("LDAP://" & Server & "/rootDSE")
+                    RootDse.AuthenticationType = AuthenticationTypes.Secure
+                    ConfigDn = CStr(RootDse.Properties("configurationNamingContext").Value)
+                End Using
+                Using Partitions As New DirectoryEntry("LDAP://" & Server & "/CN=Partitions," & ConfigDn)
+                    Partitions.AuthenticationType = AuthenticationTypes.Secure
+                    Using Searcher As New DirectorySearcher(Partitions)
+                        ' Only the cross-references of domains carry a NetBIOS name.
+                        Searcher.Filter = "(&(objectClass=crossRef)(nETBIOSName=*))"
+                        Searcher.PropertiesToLoad.Add("dnsRoot")
+                        Using Results As SearchResultCollection = Searcher.FindAll
+                            For Each Result As SearchResult In Results
+                                Dim DnsRoot As String = CStr(Result.Properties("dnsRoot")(0))
+                                If Not Domains.Exists(Function(d) String.Equals(d.Name, DnsRoot, StringComparison.OrdinalIgnoreCase)) Then Domains.Add(New DomainInfo With {.Name = DnsRoot})
+                            Next
+                        End Using
+                    End Using
+                End Using
+            Catch ex As Exception
+                Permissions.Log.WriteDebugEntry("Error listing the domains of the forest of " & LocalDomain & ": " & ex.Message)
+            End Try
+            Return Domains
         End Function
     End Class
 End Namespace
