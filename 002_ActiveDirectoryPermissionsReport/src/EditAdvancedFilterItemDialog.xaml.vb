@@ -254,7 +254,7 @@ Public Class EditAdvancedFilterItemDialog
             'Determine data entry method and show value entry dialog
             Select Case CType(PropertyCombo.SelectedItem, Tuple(Of String, FilterCondition.FilterTargetType)).Item2
 
-                Case FilterCondition.FilterTargetType.Name
+                Case FilterCondition.FilterTargetType.ObjectOwnerUsername
                     Dim NameDialog As New EnterStringDialog
 
                     ' The current value is passed in so the dialog opens with it when re-editing.
@@ -271,12 +271,12 @@ Public Class EditAdvancedFilterItemDialog
                         ' Name values carry no options, so any left over from an earlier value are
                         ' dropped.
                         _CurrentOptions = Nothing
-                        ValueBox.Text = FilterCondition.GetValueDisplayText(FilterCondition.FilterTargetType.Name,
+                        ValueBox.Text = FilterCondition.GetValueDisplayText(FilterCondition.FilterTargetType.ObjectOwnerUsername,
                                                                             _CurrentValue)
                     End If
                     Exit Sub
 
-                Case FilterCondition.FilterTargetType.Sid
+                Case FilterCondition.FilterTargetType.ObjectOwnerSid
                     Dim SidDialog As New EnterStringDialog
 
                     SidDialog.SelectedString = _CurrentValue
@@ -290,7 +290,7 @@ Public Class EditAdvancedFilterItemDialog
                     If SidDialog.ShowDialog Then
                         _CurrentValue = SidDialog.SelectedString
                         _CurrentOptions = Nothing
-                        ValueBox.Text = FilterCondition.GetValueDisplayText(FilterCondition.FilterTargetType.Sid,
+                        ValueBox.Text = FilterCondition.GetValueDisplayText(FilterCondition.FilterTargetType.ObjectOwnerSid,
                                                                             _CurrentValue)
                     End If
                     Exit Sub
@@ -313,7 +313,7 @@ Public Class EditAdvancedFilterItemDialog
                     End If
                     Exit Sub
 
-                Case FilterCondition.FilterTargetType.AceCreatedFromInheritance
+                Case FilterCondition.FilterTargetType.PermissionPrincipalSid
                     Dim AceCreatedDialog As New EnterStringDialog
 
                     AceCreatedDialog.SelectedString = _CurrentValue
@@ -331,12 +331,12 @@ Public Class EditAdvancedFilterItemDialog
                     If AceCreatedDialog.ShowDialog Then
                         _CurrentValue = AceCreatedDialog.SelectedString
                         _CurrentOptions = AceCreatedDialog.Options
-                        ValueBox.Text = FilterCondition.GetValueDisplayText(FilterCondition.FilterTargetType.AceCreatedFromInheritance,
+                        ValueBox.Text = FilterCondition.GetValueDisplayText(FilterCondition.FilterTargetType.PermissionPrincipalSid,
                                                                             _CurrentValue)
                     End If
                     Exit Sub
 
-                Case FilterCondition.FilterTargetType.SourceObjectSid
+                Case FilterCondition.FilterTargetType.PermissionPrincipalUsername
                     Dim GrantedToSidDialog As New EnterStringDialog
 
                     GrantedToSidDialog.SelectedString = _CurrentValue
@@ -353,12 +353,12 @@ Public Class EditAdvancedFilterItemDialog
                     If GrantedToSidDialog.ShowDialog Then
                         _CurrentValue = GrantedToSidDialog.SelectedString
                         _CurrentOptions = GrantedToSidDialog.Options
-                        ValueBox.Text = FilterCondition.GetValueDisplayText(FilterCondition.FilterTargetType.SourceObjectSid,
+                        ValueBox.Text = FilterCondition.GetValueDisplayText(FilterCondition.FilterTargetType.PermissionPrincipalUsername,
                                                                             _CurrentValue)
                     End If
                     Exit Sub
 
-                Case FilterCondition.FilterTargetType.AllowDeny
+                Case FilterCondition.FilterTargetType.PermissionAllowOrDeny
                     Dim AllowDenyDlg As New EnterBooleanDialog
 
                     ' CBool runs only when a value exists. Otherwise the dialog keeps its own
@@ -373,12 +373,12 @@ Public Class EditAdvancedFilterItemDialog
                     If AllowDenyDlg.ShowDialog Then
                         _CurrentValue = AllowDenyDlg.SelectedValue
                         _CurrentOptions = Nothing
-                        ValueBox.Text = FilterCondition.GetValueDisplayText(FilterCondition.FilterTargetType.AllowDeny,
+                        ValueBox.Text = FilterCondition.GetValueDisplayText(FilterCondition.FilterTargetType.PermissionAllowOrDeny,
                                                                             _CurrentValue)
                     End If
                     Exit Sub
 
-                Case FilterCondition.FilterTargetType.FullAclQueryCondition
+                Case FilterCondition.FilterTargetType.ObjectAcl
                     ' The value here is itself a whole filter condition. It is edited in a nested
                     ' instance of this same dialog, and the condition it returns becomes
                     ' _CurrentValue.
@@ -394,12 +394,12 @@ Public Class EditAdvancedFilterItemDialog
                         _CurrentValue = ConditionDlg.SelectedCondition
                         ' Display text for this case is looked up by expected value type rather
                         ' than by target type.
-                        ValueBox.Text = FilterCondition.GetValueDisplayText(FilterCondition.FilterExpectedValueType.FilterCondition,
+                        ValueBox.Text = FilterCondition.GetValueDisplayText(FilterCondition.FilterExpectedValueType.PermissionEntryFromFullAclType,
                                                                             _CurrentValue)
                     End If
                     Exit Sub
 
-                Case FilterCondition.FilterTargetType.ApplyTo
+                Case FilterCondition.FilterTargetType.PermissionApplyTo
                     Dim ApplyToDialog As New EnterApplyToDialog
 
                     ApplyToDialog.Domain = Me.Domain
@@ -413,12 +413,12 @@ Public Class EditAdvancedFilterItemDialog
                     If ApplyToDialog.ShowDialog Then
                         _CurrentValue = ApplyToDialog.SelectedApplyToType
                         _CurrentOptions = Nothing
-                        ValueBox.Text = FilterCondition.GetValueDisplayText(FilterCondition.FilterTargetType.ApplyTo,
+                        ValueBox.Text = FilterCondition.GetValueDisplayText(FilterCondition.FilterTargetType.PermissionApplyTo,
                                                                             _CurrentValue)
                     End If
                     Exit Sub
 
-                Case FilterCondition.FilterTargetType.ObjectType
+                Case FilterCondition.FilterTargetType.PermissionPrincipalAccountType
                     Dim PrincipalTypeDlg As New EnterPrincipalTypeDialog
 
                     PrincipalTypeDlg.SelectedType = _CurrentValue
@@ -427,7 +427,7 @@ Public Class EditAdvancedFilterItemDialog
                     If PrincipalTypeDlg.ShowDialog Then
                         _CurrentValue = PrincipalTypeDlg.SelectedType
                         _CurrentOptions = Nothing
-                        ValueBox.Text = FilterCondition.GetValueDisplayText(FilterCondition.FilterTargetType.Sid,
+                        ValueBox.Text = FilterCondition.GetValueDisplayText(FilterCondition.FilterTargetType.PermissionPrincipalAccountType,
                                                                             _CurrentValue)
                     End If
                     Exit Sub
@@ -443,7 +443,7 @@ Public Class EditAdvancedFilterItemDialog
             'Default routine - based on expected value type
             Select Case FilterCondition.GetExpectedValueType(CType(PropertyCombo.SelectedItem, Tuple(Of String, FilterCondition.FilterTargetType)).Item2)
 
-                Case FilterCondition.FilterExpectedValueType.Boolean
+                Case FilterCondition.FilterExpectedValueType.BooleanType
                     Dim BooleanDlg As New EnterBooleanDialog
 
                     If _CurrentValue IsNot Nothing Then BooleanDlg.SelectedValue = CBool(_CurrentValue)
@@ -452,11 +452,11 @@ Public Class EditAdvancedFilterItemDialog
                     If BooleanDlg.ShowDialog Then
                         _CurrentValue = BooleanDlg.SelectedValue
                         _CurrentOptions = Nothing
-                        ValueBox.Text = FilterCondition.GetValueDisplayText(FilterCondition.FilterExpectedValueType.Boolean,
+                        ValueBox.Text = FilterCondition.GetValueDisplayText(FilterCondition.FilterExpectedValueType.BooleanType,
                                                                             _CurrentValue)
                     End If
 
-                Case FilterCondition.FilterExpectedValueType.String
+                Case FilterCondition.FilterExpectedValueType.StringType
                     Dim StringDialog As New EnterStringDialog
                     StringDialog.SelectedString = _CurrentValue
 
@@ -465,11 +465,11 @@ Public Class EditAdvancedFilterItemDialog
                     If StringDialog.ShowDialog Then
                         _CurrentValue = StringDialog.SelectedString
                         _CurrentOptions = Nothing
-                        ValueBox.Text = FilterCondition.GetValueDisplayText(FilterCondition.FilterExpectedValueType.String,
+                        ValueBox.Text = FilterCondition.GetValueDisplayText(FilterCondition.FilterExpectedValueType.StringType,
                                                                             _CurrentValue)
                     End If
 
-                Case FilterCondition.FilterExpectedValueType.FilterPermissionValueAndOptions
+                Case FilterCondition.FilterExpectedValueType.IndividualPermissionType
 
                     Dim PermValue As New EnterPermissionDialog
                     PermValue.Domain = Me.Domain
@@ -484,11 +484,11 @@ Public Class EditAdvancedFilterItemDialog
                     If PermValue.ShowDialog Then
                         _CurrentValue = PermValue.SelectedPermission
                         _CurrentOptions = PermValue.Options
-                        ValueBox.Text = FilterCondition.GetValueDisplayText(FilterCondition.FilterTargetType.ObjectPermission,
+                        ValueBox.Text = FilterCondition.GetValueDisplayText(FilterCondition.FilterTargetType.PermissionIndividualPermissionItem,
                                                                             _CurrentValue)
                     End If
 
-                Case FilterCondition.FilterExpectedValueType.Integer
+                Case FilterCondition.FilterExpectedValueType.DaysType
                     Dim NumberOfDays As New EnterDaysDialog
                     ' The stored value is handed to the dialog unchanged, or Nothing for a new
                     ' condition.
@@ -499,7 +499,7 @@ Public Class EditAdvancedFilterItemDialog
                     If NumberOfDays.ShowDialog Then
                         _CurrentValue = NumberOfDays.SelectedDays
                         _CurrentOptions = Nothing
-                        ValueBox.Text = FilterCondition.GetValueDisplayText(FilterCondition.FilterExpectedValueType.Integer,
+                        ValueBox.Text = FilterCondition.GetValueDisplayText(FilterCondition.FilterExpectedValueType.DaysType,
                                                                             _CurrentValue)
                     End If
 

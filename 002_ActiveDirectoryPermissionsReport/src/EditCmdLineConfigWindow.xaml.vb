@@ -125,7 +125,7 @@ Public Class EditCmdLineConfigWindow
                     newConfig.ReportSettings.RootDn = SpecificObjectPathBox.Text
                 End If
             ElseIf GpoRadio.IsChecked Then
-                newConfig.ReportSettings.RootType = ReportSettings.ReportRootType.GroupPolicyObject
+                newConfig.ReportSettings.RootType = ReportSettings.ReportRootType.GPO
             ElseIf CustomRadio.IsChecked Then
                 newConfig.ReportSettings.RootType = ReportSettings.ReportRootType.Custom
                 newConfig.ReportSettings.LdapServer = CustomLdapServerBox.Text
@@ -286,7 +286,7 @@ Public Class EditCmdLineConfigWindow
                     Else
                         ' do nothing
                     End If
-                Case ReportSettings.ReportRootType.GroupPolicyObject
+                Case ReportSettings.ReportRootType.GPO
                     GpoRadio.IsChecked = True
                 Case ReportSettings.ReportRootType.Custom
                     CustomRadio.IsChecked = True

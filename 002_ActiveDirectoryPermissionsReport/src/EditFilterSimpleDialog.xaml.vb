@@ -40,10 +40,10 @@ Public Class EditFilterSimpleDialog
 
     Private Sub BrowsePrincipalPermissionsBtn_Click(sender As Object, e As RoutedEventArgs) Handles BrowsePrincipalPermissionsBtn.Click
 
-        Dim ADSelectDialog As New SelectAdObjectDialog
+        Dim ADSelectDialog As New Prinovan.ActiveDirectory.Dialogs.SelectAdObjectDialog
         ADSelectDialog.Title = "Select Security Principal"
         ADSelectDialog.SelectSingleAccount = True
-        ADSelectDialog.AllowedTypes = New List(Of AdObjectType) From {AdObjectType.Group,
+        ADSelectDialog.AllowedTypes = New List(Of AdObjectType) From {AdObjectType.WindowsGroup,
                                                                        AdObjectType.User,
                                                                        AdObjectType.Computer,
                                                                        AdObjectType.ForeignSecurityPrincipal,
@@ -159,14 +159,14 @@ Public Class EditFilterSimpleDialog
                     _CurrentFilter.ObjectConditions.Add(New FilterCondition With {
                         .IsSimpleFilterCondition = True,
                         .IsObjectCondition = True,
-                        .Type = FilterCondition.FilterTargetType.ObjectIsInheritingPermissions,
+                        .Type = FilterCondition.FilterTargetType.ObjectInheritsPermissions,
                         .Operator = FilterCondition.FilterOperator.Equals,
                         .Value = True})
                 ElseIf ObjectNotInheritingChk.IsChecked Then
                     _CurrentFilter.ObjectConditions.Add(New FilterCondition With {
                         .IsSimpleFilterCondition = True,
                         .IsObjectCondition = True,
-                        .Type = FilterCondition.FilterTargetType.ObjectIsInheritingPermissions,
+                        .Type = FilterCondition.FilterTargetType.ObjectInheritsPermissions,
                         .Operator = FilterCondition.FilterOperator.Equals,
                         .Value = False})
                 End If
@@ -178,7 +178,7 @@ Public Class EditFilterSimpleDialog
                 _CurrentFilter.ObjectConditions.Add(New FilterCondition With {
                     .IsSimpleFilterCondition = True,
                     .IsObjectCondition = True,
-                    .Type = FilterCondition.FilterTargetType.IsAdvancedViewOnly,
+                    .Type = FilterCondition.FilterTargetType.ObjectShowInAdvancedViewOnly,
                     .Operator = FilterCondition.FilterOperator.Equals,
                     .Value = False})
             End If
@@ -216,14 +216,14 @@ Public Class EditFilterSimpleDialog
                     _CurrentFilter.PermissionConditions.Add(New FilterCondition With {
                         .IsSimpleFilterCondition = True,
                         .IsObjectCondition = False,
-                        .Type = FilterCondition.FilterTargetType.AccessControlEntryIsAllow,
+                        .Type = FilterCondition.FilterTargetType.PermissionAllowOrDeny,
                         .Operator = FilterCondition.FilterOperator.Equals,
                         .Value = True})
                 ElseIf DenyChk.IsChecked Then
                     _CurrentFilter.PermissionConditions.Add(New FilterCondition With {
                         .IsSimpleFilterCondition = True,
                         .IsObjectCondition = False,
-                        .Type = FilterCondition.FilterTargetType.AccessControlEntryIsAllow,
+                        .Type = FilterCondition.FilterTargetType.PermissionAllowOrDeny,
                         .Operator = FilterCondition.FilterOperator.Equals,
                         .Value = False})
                 End If
@@ -234,14 +234,14 @@ Public Class EditFilterSimpleDialog
                     _CurrentFilter.PermissionConditions.Add(New FilterCondition With {
                         .IsSimpleFilterCondition = True,
                         .IsObjectCondition = False,
-                        .Type = FilterCondition.FilterTargetType.AccessControlEntryIsInherited,
+                        .Type = FilterCondition.FilterTargetType.PermissionIsInherited,
                         .Operator = FilterCondition.FilterOperator.Equals,
                         .Value = True})
                 ElseIf PermissionNotInheritedChk.IsChecked Then
                     _CurrentFilter.PermissionConditions.Add(New FilterCondition With {
                         .IsSimpleFilterCondition = True,
                         .IsObjectCondition = False,
-                        .Type = FilterCondition.FilterTargetType.AccessControlEntryIsInherited,
+                        .Type = FilterCondition.FilterTargetType.PermissionIsInherited,
                         .Operator = FilterCondition.FilterOperator.Equals,
                         .Value = False})
                 End If
@@ -251,19 +251,19 @@ Public Class EditFilterSimpleDialog
                 tmpCondition = New FilterCondition With {
                     .IsSimpleFilterCondition = True,
                     .IsObjectCondition = False,
-                    .Type = FilterCondition.FilterTargetType.AccessControlEntrySecurityPrincipal,
+                    .Type = FilterCondition.FilterTargetType.PermissionPrincipalUsername,
                     .Operator = FilterCondition.FilterOperator.Equals,
                     .Value = PermissionsAccountBox.Text}
 
                 If AllGroupsChk.IsChecked Then
-                    ' AllGroupsChk is tested first and stores NestedGroups, while
-                    ' DirectGroupsChk stores AllGroups. Window_Loaded reads these back the
-                    ' same way: AllGroups ticks only DirectGroupsChk, and NestedGroups ticks
-                    ' both. Keep the two mappings in step or a saved filter will reload with
-                    ' different boxes.
-                    tmpCondition.Options = FilterCondition.FilterOption.NestedGroups
+                    ' AllGroupsChk is tested first and stores CheckAllGroupMembers, while
+                    ' DirectGroupsChk stores CheckDirectGroupMembers. Window_Loaded reads these
+                    ' back the same way: CheckDirectGroupMembers ticks only DirectGroupsChk, and
+                    ' CheckAllGroupMembers ticks both. Keep the two mappings in step or a saved
+                    ' filter will reload with different boxes.
+                    tmpCondition.Options = FilterCondition.FilterOption.CheckAllGroupMembers
                 ElseIf DirectGroupsChk.IsChecked Then
-                    tmpCondition.Options = FilterCondition.FilterOption.AllGroups
+                    tmpCondition.Options = FilterCondition.FilterOption.CheckDirectGroupMembers
                 End If
 
                 _CurrentFilter.PermissionConditions.Add(tmpCondition)
@@ -273,7 +273,7 @@ Public Class EditFilterSimpleDialog
                 _CurrentFilter.PermissionConditions.Add(New FilterCondition With {
                     .IsSimpleFilterCondition = True,
                     .IsObjectCondition = False,
-                    .Type = FilterCondition.FilterTargetType.AccessControlEntryPermission,
+                    .Type = FilterCondition.FilterTargetType.PermissionIndividualPermissionItem,
                     .Operator = FilterCondition.FilterOperator.Equals,
                     .Value = _SelectedPermission,
                     .Options = _SelectedPermissionOptions})
@@ -298,8 +298,8 @@ Public Class EditFilterSimpleDialog
         ' The list is empty only when BuildFilter added no inheritance or advanced-view
         ' condition, because those are added before any class. Example: with none of them and
         ' OU, container and user ticked, "organizationalUnit" stays a top-level condition, and
-        ' a group holds "container" then "user" joined by OR. With an inheritance condition
-        ' present, all three classes go into the group.
+        ' a group joined to it by OR holds "container" then "user" joined by OR. With an
+        ' inheritance condition present, all three classes go into the group.
         If _CurrentFilter.ObjectConditions.Count = 0 Then
             _CurrentFilter.ObjectConditions.Add(New FilterCondition With {
                 .IsSimpleFilterCondition = True,
@@ -323,6 +323,9 @@ Public Class EditFilterSimpleDialog
                 tmpCondition = New FilterCondition()
                 tmpCondition.IsGroup = True
                 tmpCondition.IsSimpleFilterCondition = True
+                ' A group that follows a top-level class is joined to it by OR, so an object of
+                ' any of the ticked classes matches.
+                tmpCondition.OperatorToPreviousIsOr = (_CurrentFilter.ObjectConditions(0).Type = FilterCondition.FilterTargetType.ObjectClass)
 
                 _CurrentFilter.ObjectConditions.Add(tmpCondition)
             End If
@@ -429,14 +432,14 @@ Public Class EditFilterSimpleDialog
                                     Case "contact"
                                         ContactChk.IsChecked = True
                                 End Select
-                            Case FilterCondition.FilterTargetType.ObjectIsInheritingPermissions
+                            Case FilterCondition.FilterTargetType.ObjectInheritsPermissions
                                 blnObjInheritance = True
                                 If CBool(objFilter.Value) Then
                                     ObjectInheritingChk.IsChecked = True
                                 Else
                                     ObjectNotInheritingChk.IsChecked = True
                                 End If
-                            Case FilterCondition.FilterTargetType.IsAdvancedViewOnly
+                            Case FilterCondition.FilterTargetType.ObjectShowInAdvancedViewOnly
                                 If CBool(objFilter.Value) = False Then
                                     ExcludeAdvancedViewChk.IsChecked = True
                                 End If
@@ -474,44 +477,34 @@ Public Class EditFilterSimpleDialog
                 ' Condition types marked "Do nothing" leave the controls unchanged.
                 For Each conPermission As FilterCondition In _CurrentFilter.PermissionConditions
                     Select Case conPermission.Type
-                        Case FilterCondition.FilterTargetType.AccessControlEntrySecurityPrincipal
+                        Case FilterCondition.FilterTargetType.PermissionPrincipalUsername
                             PermissionPrincipalChk.IsChecked = True
                             PermissionsAccountBox.Text = CStr(conPermission.Value)
-                            If conPermission.Options = FilterCondition.FilterOption.AllGroups Then
+                            If conPermission.Options = FilterCondition.FilterOption.CheckDirectGroupMembers Then
                                 DirectGroupsChk.IsChecked = True
-                            ElseIf conPermission.Options = FilterCondition.FilterOption.NestedGroups Then
+                            ElseIf conPermission.Options = FilterCondition.FilterOption.CheckAllGroupMembers Then
                                 DirectGroupsChk.IsChecked = True
                                 AllGroupsChk.IsChecked = True
                             Else
                                 'Do nothing
                             End If
-                        Case FilterCondition.FilterTargetType.AccessControlEntryAllowFullControl
-                            'do nothing
-                        Case FilterCondition.FilterTargetType.AccessControlEntryIsAllow
+                        Case FilterCondition.FilterTargetType.PermissionAllowOrDeny
                             blnAllowDeny = True
                             If CBool(conPermission.Value) Then
                                 AllowChk.IsChecked = True
                             Else
                                 DenyChk.IsChecked = True
                             End If
-                        Case FilterCondition.FilterTargetType.AccessControlEntryCanWrite
+                        Case FilterCondition.FilterTargetType.ObjectInheritsPermissions
                             'Do nothing
-                        Case FilterCondition.FilterTargetType.AccessControlEntryIsExplicitForAccountOnObject
-                            'Do nothing
-                        Case FilterCondition.FilterTargetType.ObjectIsInheritingPermissions
-                            'Do nothing
-                        Case FilterCondition.FilterTargetType.AccessControlEntryIsInherited
+                        Case FilterCondition.FilterTargetType.PermissionIsInherited
                             blnPermInheritance = True
                             If CBool(conPermission.Value) Then
                                 PermissionInheritedChk.IsChecked = True
                             Else
                                 PermissionNotInheritedChk.IsChecked = True
                             End If
-                        Case FilterCondition.FilterTargetType.AccessControlEntryHasApplyOption
-                            'Do nothing
-                        Case FilterCondition.FilterTargetType.SecurityPrincipalIsReplicationInbound
-                            'Do nothing
-                        Case FilterCondition.FilterTargetType.AccessControlEntryPermission
+                        Case FilterCondition.FilterTargetType.PermissionIndividualPermissionItem
                             PermissionsChk.IsChecked = True
                             ' _SelectedPermission and its options are restored here so OK can
                             ' rebuild the same condition without reopening the permission
@@ -639,7 +632,7 @@ Public Class EditFilterSimpleDialog
             _SelectedPermissionOptions = dialog.Options
             ' The label shows the permission value only. The options are kept in
             ' _SelectedPermissionOptions and go into the condition at build time.
-            PermissionLbl.Text = FilterCondition.GetValueDisplayText(FilterCondition.FilterExpectedValueType.Permission, _SelectedPermission)
+            PermissionLbl.Text = FilterCondition.GetValueDisplayText(FilterCondition.FilterExpectedValueType.IndividualPermissionType, _SelectedPermission)
         End If
     End Sub
 

@@ -50,7 +50,7 @@ Class EnterApplyToDialog
                     Try
                         'Try to select the selected class from the list
                         If SelectedApplyToType IsNot Nothing Then
-                            If SelectedApplyToType.ApplyTo = PermissionEntry.ApplyToType.ChildrenOfClass Then
+                            If SelectedApplyToType.ApplyTo = PermissionEntry.ApplyToType.SpecificClassOnly Then
                                 If SelectedApplyToType.SchemaEntry IsNot Nothing Then
                                     For iClass = 0 To ClassList.Count - 1
                                         ' Matched on GUID rather than object reference against the
@@ -107,7 +107,7 @@ Class EnterApplyToDialog
                         ThisOnlyRadio.IsChecked = True
                     Case PermissionEntry.ApplyToType.ChildrenOnly
                         ChildOnlyRadio.IsChecked = True
-                    Case PermissionEntry.ApplyToType.ChildrenOfClass
+                    Case PermissionEntry.ApplyToType.SpecificClassOnly
                         ChildClassRadio.IsChecked = True
                 End Select
             End If
@@ -133,7 +133,7 @@ Class EnterApplyToDialog
         ElseIf ThisOnlyRadio.IsChecked = True Then
             SelectedApplyToType = New FilterApplyToValue(PermissionEntry.ApplyToType.ThisObjectOnly, Nothing)
         ElseIf ChildClassRadio.IsChecked = True Then
-            SelectedApplyToType = New FilterApplyToValue(PermissionEntry.ApplyToType.ChildrenOfClass, CType(ChildClassBox.SelectedItem, ADSchemaEntry))
+            SelectedApplyToType = New FilterApplyToValue(PermissionEntry.ApplyToType.SpecificClassOnly, CType(ChildClassBox.SelectedItem, ADSchemaEntry))
         End If
 
         DialogResult = True

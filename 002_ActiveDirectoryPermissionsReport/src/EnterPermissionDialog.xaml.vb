@@ -66,26 +66,26 @@ Partial Public Class EnterPermissionDialog
     ''' </summary>
     Private Function GetPermissionTypeFromAdRights(ByVal Permission As System.DirectoryServices.ActiveDirectoryRights, ByVal Target As ADSchemaEntry) As PermissionEntry.PermissionType
         Select Case Permission
-            Case DirectoryServices.ActiveDirectoryRights.CreateChild : If Target Is Nothing Then Return PermissionEntry.PermissionType.CreateChild Else Return PermissionEntry.PermissionType.CreateChildWithType
+            Case DirectoryServices.ActiveDirectoryRights.CreateChild : If Target Is Nothing Then Return PermissionEntry.PermissionType.CreateAllChildObjects Else Return PermissionEntry.PermissionType.CreateSpecificChildObject
             Case DirectoryServices.ActiveDirectoryRights.Delete : Return PermissionEntry.PermissionType.Delete
-            Case DirectoryServices.ActiveDirectoryRights.DeleteChild : If Target Is Nothing Then Return PermissionEntry.PermissionType.DeleteChild Else Return PermissionEntry.PermissionType.DeleteChildWithType
-            Case DirectoryServices.ActiveDirectoryRights.DeleteTree : Return PermissionEntry.PermissionType.DeleteTree
-            Case DirectoryServices.ActiveDirectoryRights.ExtendedRight : If Target Is Nothing Then Return PermissionEntry.PermissionType.AllExtendedRights Else Return PermissionEntry.PermissionType.ExtendedRight
-            Case DirectoryServices.ActiveDirectoryRights.GenericAll : Return PermissionEntry.PermissionType.AllRights
-            Case DirectoryServices.ActiveDirectoryRights.ListChildren : Return PermissionEntry.PermissionType.ListChildren
+            Case DirectoryServices.ActiveDirectoryRights.DeleteChild : If Target Is Nothing Then Return PermissionEntry.PermissionType.DeleteAllChildObjects Else Return PermissionEntry.PermissionType.DeleteSpecificChildObjects
+            Case DirectoryServices.ActiveDirectoryRights.DeleteTree : Return PermissionEntry.PermissionType.DeleteSubTree
+            Case DirectoryServices.ActiveDirectoryRights.ExtendedRight : If Target Is Nothing Then Return PermissionEntry.PermissionType.AllExtendedRights Else Return PermissionEntry.PermissionType.SpecificExtendedRights
+            Case DirectoryServices.ActiveDirectoryRights.GenericAll : Return PermissionEntry.PermissionType.FullControl
+            Case DirectoryServices.ActiveDirectoryRights.ListChildren : Return PermissionEntry.PermissionType.ListContents
             Case DirectoryServices.ActiveDirectoryRights.ListObject : Return PermissionEntry.PermissionType.List
             Case DirectoryServices.ActiveDirectoryRights.ReadControl : Return PermissionEntry.PermissionType.ReadPermissions
-            Case DirectoryServices.ActiveDirectoryRights.ReadProperty : If Target Is Nothing Then Return PermissionEntry.PermissionType.ReadAllProperties Else Return PermissionEntry.PermissionType.ReadProperty
-            Case DirectoryServices.ActiveDirectoryRights.Self : If Target Is Nothing Then Return PermissionEntry.PermissionType.AllValidatedWrites Else Return PermissionEntry.PermissionType.ValidatedWrite
+            Case DirectoryServices.ActiveDirectoryRights.ReadProperty : If Target Is Nothing Then Return PermissionEntry.PermissionType.ReadAllProperties Else Return PermissionEntry.PermissionType.ReadSpecificProperty
+            Case DirectoryServices.ActiveDirectoryRights.Self : If Target Is Nothing Then Return PermissionEntry.PermissionType.AllValidatedWrites Else Return PermissionEntry.PermissionType.SpecificValidatedWrite
             Case DirectoryServices.ActiveDirectoryRights.WriteDacl : Return PermissionEntry.PermissionType.ModifyPermissions
             Case DirectoryServices.ActiveDirectoryRights.WriteOwner : Return PermissionEntry.PermissionType.ModifyOwner
-            Case DirectoryServices.ActiveDirectoryRights.WriteProperty : If Target Is Nothing Then Return PermissionEntry.PermissionType.WriteAllProperties Else Return PermissionEntry.PermissionType.WriteProperty
+            Case DirectoryServices.ActiveDirectoryRights.WriteProperty : If Target Is Nothing Then Return PermissionEntry.PermissionType.WriteAllProperties Else Return PermissionEntry.PermissionType.WriteSpecificProperty
             Case Else : MessageBox.Show("Unrecognised permission type " & Permission.ToString(), "Invalid Permission", MessageBoxButton.OK, MessageBoxImage.Exclamation)
         End Select
 
         ' Unknown is not in the combo list, so when preselecting, no entry matches and nothing is
         ' selected.
-        Return PermissionEntry.PermissionType.Unknown
+        Return PermissionEntry.PermissionType.None
     End Function
 #End Region
 
@@ -107,10 +107,10 @@ Partial Public Class EnterPermissionDialog
         ' untyped variants always pass Nothing, so GetPermissionTypeFromAdRights can recover the
         ' same entry when the dialog is reopened.
         Select Case CType(PermissionTypeCombo.SelectedItem, Tuple(Of String, PermissionEntry.PermissionType)).Item2
-            Case PermissionEntry.PermissionType.AllRights : Me.SelectedPermission = New FilterPermissionValue(DirectoryServices.ActiveDirectoryRights.GenericAll, Nothing)
+            Case PermissionEntry.PermissionType.FullControl : Me.SelectedPermission = New FilterPermissionValue(DirectoryServices.ActiveDirectoryRights.GenericAll, Nothing)
             Case PermissionEntry.PermissionType.ReadAllProperties : Me.SelectedPermission = New FilterPermissionValue(DirectoryServices.ActiveDirectoryRights.ReadProperty, Nothing)
             Case PermissionEntry.PermissionType.WriteAllProperties : Me.SelectedPermission = New FilterPermissionValue(DirectoryServices.ActiveDirectoryRights.WriteProperty, Nothing)
-            Case PermissionEntry.PermissionType.ReadProperty
+            Case PermissionEntry.PermissionType.ReadSpecificProperty
                 ' Returning here leaves the dialog open with SelectedPermission and Options
                 ' unchanged.
                 If SchemaCombo.SelectedItem Is Nothing Then
@@ -118,14 +118,14 @@ Partial Public Class EnterPermissionDialog
                     Return
                 End If
                 Me.SelectedPermission = New FilterPermissionValue(DirectoryServices.ActiveDirectoryRights.ReadProperty, SchemaCombo.SelectedItem)
-            Case PermissionEntry.PermissionType.WriteProperty
+            Case PermissionEntry.PermissionType.WriteSpecificProperty
                 If SchemaCombo.SelectedItem Is Nothing Then
                     MessageBox.Show("Please select a property from the list", "No Property Selected", MessageBoxButton.OK, MessageBoxImage.Exclamation)
                     Return
                 End If
                 Me.SelectedPermission = New FilterPermissionValue(DirectoryServices.ActiveDirectoryRights.WriteProperty, SchemaCombo.SelectedItem)
-            Case PermissionEntry.PermissionType.CreateChild : Me.SelectedPermission = New FilterPermissionValue(DirectoryServices.ActiveDirectoryRights.CreateChild, Nothing)
-            Case PermissionEntry.PermissionType.CreateChildWithType
+            Case PermissionEntry.PermissionType.CreateAllChildObjects : Me.SelectedPermission = New FilterPermissionValue(DirectoryServices.ActiveDirectoryRights.CreateChild, Nothing)
+            Case PermissionEntry.PermissionType.CreateSpecificChildObject
                 If SchemaCombo.SelectedItem Is Nothing Then
                     MessageBox.Show("Please select an object type from the list of AD object classes", "No Object Class Selected", MessageBoxButton.OK, MessageBoxImage.Exclamation)
                     Return
@@ -133,27 +133,27 @@ Partial Public Class EnterPermissionDialog
 
                 Me.SelectedPermission = New FilterPermissionValue(DirectoryServices.ActiveDirectoryRights.CreateChild, SchemaCombo.SelectedItem)
             Case PermissionEntry.PermissionType.Delete : Me.SelectedPermission = New FilterPermissionValue(DirectoryServices.ActiveDirectoryRights.Delete, Nothing)
-            Case PermissionEntry.PermissionType.DeleteChild : Me.SelectedPermission = New FilterPermissionValue(DirectoryServices.ActiveDirectoryRights.DeleteChild, Nothing)
-            Case PermissionEntry.PermissionType.DeleteChildWithType
+            Case PermissionEntry.PermissionType.DeleteAllChildObjects : Me.SelectedPermission = New FilterPermissionValue(DirectoryServices.ActiveDirectoryRights.DeleteChild, Nothing)
+            Case PermissionEntry.PermissionType.DeleteSpecificChildObjects
                 If SchemaCombo.SelectedItem Is Nothing Then
                     MessageBox.Show("Please select an object type from the list of AD object classes", "No Object Class Selected", MessageBoxButton.OK, MessageBoxImage.Exclamation)
                     Return
                 End If
 
                 Me.SelectedPermission = New FilterPermissionValue(DirectoryServices.ActiveDirectoryRights.DeleteChild, SchemaCombo.SelectedItem)
-            Case PermissionEntry.PermissionType.DeleteTree : Me.SelectedPermission = New FilterPermissionValue(DirectoryServices.ActiveDirectoryRights.DeleteTree, Nothing)
+            Case PermissionEntry.PermissionType.DeleteSubTree : Me.SelectedPermission = New FilterPermissionValue(DirectoryServices.ActiveDirectoryRights.DeleteTree, Nothing)
             Case PermissionEntry.PermissionType.AllExtendedRights : Me.SelectedPermission = New FilterPermissionValue(DirectoryServices.ActiveDirectoryRights.ExtendedRight, Nothing)
-            Case PermissionEntry.PermissionType.ExtendedRight
+            Case PermissionEntry.PermissionType.SpecificExtendedRights
                 If SchemaCombo.SelectedItem Is Nothing Then
                     MessageBox.Show("Please select an extended right from the list", "No Extended Right Selected", MessageBoxButton.OK, MessageBoxImage.Exclamation)
                     Return
                 End If
                 Me.SelectedPermission = New FilterPermissionValue(DirectoryServices.ActiveDirectoryRights.ExtendedRight, SchemaCombo.SelectedItem)
-            Case PermissionEntry.PermissionType.ListChildren : Me.SelectedPermission = New FilterPermissionValue(DirectoryServices.ActiveDirectoryRights.ListChildren, Nothing)
+            Case PermissionEntry.PermissionType.ListContents : Me.SelectedPermission = New FilterPermissionValue(DirectoryServices.ActiveDirectoryRights.ListChildren, Nothing)
             Case PermissionEntry.PermissionType.List : Me.SelectedPermission = New FilterPermissionValue(DirectoryServices.ActiveDirectoryRights.ListObject, Nothing)
             Case PermissionEntry.PermissionType.ReadPermissions : Me.SelectedPermission = New FilterPermissionValue(DirectoryServices.ActiveDirectoryRights.ReadControl, Nothing)
             Case PermissionEntry.PermissionType.AllValidatedWrites : Me.SelectedPermission = New FilterPermissionValue(DirectoryServices.ActiveDirectoryRights.Self, Nothing)
-            Case PermissionEntry.PermissionType.ValidatedWrite
+            Case PermissionEntry.PermissionType.SpecificValidatedWrite
                 If SchemaCombo.SelectedItem Is Nothing Then
                     MessageBox.Show("Please select a validated write from the list", "No Validated Write Selected", MessageBoxButton.OK, MessageBoxImage.Exclamation)
                     Return
@@ -166,9 +166,9 @@ Partial Public Class EnterPermissionDialog
 
         ' IsChecked is a nullable Boolean; anything other than True gives Normal.
         If ExplicitChk.IsChecked Then
-            Me.Options = FilterCondition.FilterOption.Explicit
+            Me.Options = FilterCondition.FilterOption.ExplicitOnly
         Else
-            Me.Options = FilterCondition.FilterOption.Normal
+            Me.Options = FilterCondition.FilterOption.None
         End If
 
         ' Setting DialogResult closes a dialog shown with ShowDialog and returns True to the
@@ -184,22 +184,22 @@ Partial Public Class EnterPermissionDialog
 
         ' The order here is the display order. The first entry must stay one that needs no schema
         ' target (see PermissionTypeCombo_SelectionChanged).
-        Types.Add(New Tuple(Of String, PermissionEntry.PermissionType)("Full control", PermissionEntry.PermissionType.AllRights))
+        Types.Add(New Tuple(Of String, PermissionEntry.PermissionType)("Full control", PermissionEntry.PermissionType.FullControl))
         Types.Add(New Tuple(Of String, PermissionEntry.PermissionType)("Read all properties", PermissionEntry.PermissionType.ReadAllProperties))
         Types.Add(New Tuple(Of String, PermissionEntry.PermissionType)("Write all properties", PermissionEntry.PermissionType.WriteAllProperties))
-        Types.Add(New Tuple(Of String, PermissionEntry.PermissionType)("Read specified property", PermissionEntry.PermissionType.ReadProperty))
-        Types.Add(New Tuple(Of String, PermissionEntry.PermissionType)("Write specified property", PermissionEntry.PermissionType.WriteProperty))
+        Types.Add(New Tuple(Of String, PermissionEntry.PermissionType)("Read specified property", PermissionEntry.PermissionType.ReadSpecificProperty))
+        Types.Add(New Tuple(Of String, PermissionEntry.PermissionType)("Write specified property", PermissionEntry.PermissionType.WriteSpecificProperty))
         Types.Add(New Tuple(Of String, PermissionEntry.PermissionType)("All extended rights", PermissionEntry.PermissionType.AllExtendedRights))
-        Types.Add(New Tuple(Of String, PermissionEntry.PermissionType)("Specified extended right", PermissionEntry.PermissionType.ExtendedRight))
+        Types.Add(New Tuple(Of String, PermissionEntry.PermissionType)("Specified extended right", PermissionEntry.PermissionType.SpecificExtendedRights))
         Types.Add(New Tuple(Of String, PermissionEntry.PermissionType)("All validated writes", PermissionEntry.PermissionType.AllValidatedWrites))
-        Types.Add(New Tuple(Of String, PermissionEntry.PermissionType)("Specified validated write", PermissionEntry.PermissionType.ValidatedWrite))
-        Types.Add(New Tuple(Of String, PermissionEntry.PermissionType)("Create child objects", PermissionEntry.PermissionType.CreateChild))
-        Types.Add(New Tuple(Of String, PermissionEntry.PermissionType)("Create child objects of specified type", PermissionEntry.PermissionType.CreateChildWithType))
+        Types.Add(New Tuple(Of String, PermissionEntry.PermissionType)("Specified validated write", PermissionEntry.PermissionType.SpecificValidatedWrite))
+        Types.Add(New Tuple(Of String, PermissionEntry.PermissionType)("Create child objects", PermissionEntry.PermissionType.CreateAllChildObjects))
+        Types.Add(New Tuple(Of String, PermissionEntry.PermissionType)("Create child objects of specified type", PermissionEntry.PermissionType.CreateSpecificChildObject))
         Types.Add(New Tuple(Of String, PermissionEntry.PermissionType)("Delete", PermissionEntry.PermissionType.Delete))
-        Types.Add(New Tuple(Of String, PermissionEntry.PermissionType)("Delete child objects", PermissionEntry.PermissionType.DeleteChild))
-        Types.Add(New Tuple(Of String, PermissionEntry.PermissionType)("Delete child objects of specified type", PermissionEntry.PermissionType.DeleteChildWithType))
-        Types.Add(New Tuple(Of String, PermissionEntry.PermissionType)("Delete subtree", PermissionEntry.PermissionType.DeleteTree))
-        Types.Add(New Tuple(Of String, PermissionEntry.PermissionType)("List contents", PermissionEntry.PermissionType.ListChildren))
+        Types.Add(New Tuple(Of String, PermissionEntry.PermissionType)("Delete child objects", PermissionEntry.PermissionType.DeleteAllChildObjects))
+        Types.Add(New Tuple(Of String, PermissionEntry.PermissionType)("Delete child objects of specified type", PermissionEntry.PermissionType.DeleteSpecificChildObjects))
+        Types.Add(New Tuple(Of String, PermissionEntry.PermissionType)("Delete subtree", PermissionEntry.PermissionType.DeleteSubTree))
+        Types.Add(New Tuple(Of String, PermissionEntry.PermissionType)("List contents", PermissionEntry.PermissionType.ListContents))
         Types.Add(New Tuple(Of String, PermissionEntry.PermissionType)("List", PermissionEntry.PermissionType.List))
         Types.Add(New Tuple(Of String, PermissionEntry.PermissionType)("Read permissions", PermissionEntry.PermissionType.ReadPermissions))
         Types.Add(New Tuple(Of String, PermissionEntry.PermissionType)("Modify permissions", PermissionEntry.PermissionType.ModifyPermissions))
@@ -208,7 +208,7 @@ Partial Public Class EnterPermissionDialog
         Me.PermissionTypeCombo.ItemsSource = Types
 
         ' Only Explicit checks the box; every other option leaves it unchecked.
-        If Me.Options = FilterCondition.FilterOption.Explicit Then
+        If Me.Options = FilterCondition.FilterOption.ExplicitOnly Then
             ExplicitChk.IsChecked = True
         End If
 
@@ -241,16 +241,16 @@ Partial Public Class EnterPermissionDialog
         Me.OKBtn.IsEnabled = False
         Me.PermissionTypeCombo.IsEnabled = False
         Me.SchemaCombo.Visibility = Windows.Visibility.Hidden
-        Dim Activity As Threading.Thread = Nothing
+        Dim Activity As System.Threading.Thread = Nothing
 
         If StartSub = LoadType.Classes Then
-            Activity = New Threading.Thread(AddressOf Me.LoadClasses)
+            Activity = New System.Threading.Thread(AddressOf Me.LoadClasses)
         ElseIf StartSub = LoadType.ExtendedRight Then
-            Activity = New Threading.Thread(AddressOf Me.LoadExtendedRights)
+            Activity = New System.Threading.Thread(AddressOf Me.LoadExtendedRights)
         ElseIf StartSub = LoadType.Properties Then
-            Activity = New Threading.Thread(AddressOf Me.LoadProperties)
+            Activity = New System.Threading.Thread(AddressOf Me.LoadProperties)
         ElseIf StartSub = LoadType.ValidatedRights Then
-            Activity = New Threading.Thread(AddressOf Me.LoadValidatedWrites)
+            Activity = New System.Threading.Thread(AddressOf Me.LoadValidatedWrites)
         Else
             MessageBox.Show("Internal error: Invalid load type requested", "Invalid Load Type Specified", MessageBoxButton.OK, MessageBoxImage.Error)
             Return
@@ -359,7 +359,7 @@ Partial Public Class EnterPermissionDialog
 
         Select Case CType(PermissionTypeCombo.SelectedItem, Tuple(Of String, PermissionEntry.PermissionType)).Item2
             'Classes
-            Case PermissionEntry.PermissionType.CreateChildWithType, PermissionEntry.PermissionType.DeleteChildWithType
+            Case PermissionEntry.PermissionType.CreateSpecificChildObject, PermissionEntry.PermissionType.DeleteSpecificChildObjects
                 Me.SchemaPanel.Visibility = Windows.Visibility.Visible
                 Me.SchemaPrompLbl.Text = "Object class: "
 
@@ -373,20 +373,20 @@ Partial Public Class EnterPermissionDialog
                 End If
 
             'Properties
-            Case PermissionEntry.PermissionType.ReadProperty, PermissionEntry.PermissionType.WriteProperty
+            Case PermissionEntry.PermissionType.ReadSpecificProperty, PermissionEntry.PermissionType.WriteSpecificProperty
                 Me.SchemaPanel.Visibility = Windows.Visibility.Visible
                 Me.SchemaPrompLbl.Text = "Property: "
                 ' Unlike classes, the list is queried each time this type is picked.
                 StartLoad(LoadType.Properties)
 
             'Validated writes
-            Case PermissionEntry.PermissionType.ValidatedWrite
+            Case PermissionEntry.PermissionType.SpecificValidatedWrite
                 Me.SchemaPanel.Visibility = Windows.Visibility.Visible
                 Me.SchemaPrompLbl.Text = "Validated write: "
                 StartLoad(LoadType.ValidatedRights)
 
             'Extended rights
-            Case PermissionEntry.PermissionType.ExtendedRight
+            Case PermissionEntry.PermissionType.SpecificExtendedRights
                 Me.SchemaPanel.Visibility = Windows.Visibility.Visible
                 Me.SchemaPrompLbl.Text = "Extended right: "
                 StartLoad(LoadType.ExtendedRight)

@@ -30,7 +30,7 @@ Public Class EnterPrincipalTypeDialog
             ' Types without their own radio button, such as Unspecified, fall through to Other.
             If SelectedType = Prinovan.ActiveDirectory.DomainInfo.AdObjectType.Computer Then
                 ComputerRadio.IsChecked = True
-            ElseIf SelectedType = Prinovan.ActiveDirectory.DomainInfo.AdObjectType.Group Then
+            ElseIf SelectedType = Prinovan.ActiveDirectory.DomainInfo.AdObjectType.WindowsGroup Then
                 GroupRadio.IsChecked = True
             ElseIf SelectedType = Prinovan.ActiveDirectory.DomainInfo.AdObjectType.User Then
                 UserRadio.IsChecked = True
@@ -51,7 +51,7 @@ Public Class EnterPrincipalTypeDialog
         ElseIf ComputerRadio.IsChecked Then
             SelectedType = Prinovan.ActiveDirectory.DomainInfo.AdObjectType.Computer
         ElseIf GroupRadio.IsChecked Then
-            SelectedType = Prinovan.ActiveDirectory.DomainInfo.AdObjectType.Group
+            SelectedType = Prinovan.ActiveDirectory.DomainInfo.AdObjectType.WindowsGroup
         Else
             SelectedType = Prinovan.ActiveDirectory.DomainInfo.AdObjectType.Unspecified
         End If

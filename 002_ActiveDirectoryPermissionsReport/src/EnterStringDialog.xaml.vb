@@ -33,13 +33,13 @@ Public Class EnterStringDialog
         Options = FilterCondition.FilterOption.None
         ' AndAlso binds tighter than OrElse, so NotEquals reads the radios even when
         ' IsPrincipalType is False.
-        If (Me.IsPrincipalType AndAlso Me.SelectedOperator = FilterCondition.FilterOperator.Equals) OrElse Me.SelectedOperator = FilterCondition.FilterOperator.NotEquals Then
+        If (Me.IsPrincipalType AndAlso Me.SelectedOperator = FilterCondition.FilterOperator.Equals) OrElse Me.SelectedOperator = FilterCondition.FilterOperator.DoesNotEqual Then
             ' IsChecked is a nullable Boolean; only True counts, so the default ExplicitRadio
             ' leaves Options at None.
             If Me.DirectGroupRadio.IsChecked Then
-                Options = FilterCondition.FilterOption.DirectGroupsOnly
+                Options = FilterCondition.FilterOption.CheckDirectGroupMembers
             ElseIf Me.NestedGroupRadio.IsChecked Then
-                Options = FilterCondition.FilterOption.RecursiveGroupsOnly
+                Options = FilterCondition.FilterOption.CheckAllGroupMembers
             End If
         Else
             Options = FilterCondition.FilterOption.None
@@ -62,7 +62,7 @@ Public Class EnterStringDialog
             Me.BrowseBtn.Visibility = Windows.Visibility.Visible
             Me.AdImg.Source = Prinovan.ActiveDirectory.Icons.UserImage
 
-            If Me.SelectedOperator = FilterCondition.FilterOperator.Equals OrElse Me.SelectedOperator = FilterCondition.FilterOperator.NotEquals Then
+            If Me.SelectedOperator = FilterCondition.FilterOperator.Equals OrElse Me.SelectedOperator = FilterCondition.FilterOperator.DoesNotEqual Then
                 Me.OptionsPanel.Visibility = Windows.Visibility.Visible
             End If
             
@@ -79,9 +79,9 @@ Public Class EnterStringDialog
             Me.ValueBox.Text = Me.SelectedString
             ' Radios are preset only when a SelectedString is also passed in; Options alone is
             ' ignored.
-            If Me.Options = FilterCondition.FilterOption.RecursiveGroupsOnly Then
+            If Me.Options = FilterCondition.FilterOption.CheckAllGroupMembers Then
                 Me.NestedGroupRadio.IsChecked = True
-            ElseIf Me.Options = FilterCondition.FilterOption.DirectGroupsOnly Then
+            ElseIf Me.Options = FilterCondition.FilterOption.CheckDirectGroupMembers Then
                 Me.DirectGroupRadio.IsChecked = True
             End If
 
@@ -95,7 +95,7 @@ Public Class EnterStringDialog
 
         ' Single selection makes SelectedAccounts(0) the only picked account.
         Dim Dlg = New Prinovan.ActiveDirectory.Dialogs.SelectAdObjectDialog With {.Title = "Select Security Principal", .SelectSingleAccount = True}
-        Dlg.AllowedTypes = New List(Of AdObjectType) From {AdObjectType.Group, AdObjectType.User, AdObjectType.Computer, AdObjectType.ForeignSecurityPrincipal, AdObjectType.Well_known_Security_Principal}
+        Dlg.AllowedTypes = New List(Of AdObjectType) From {AdObjectType.WindowsGroup, AdObjectType.User, AdObjectType.Computer, AdObjectType.ForeignSecurityPrincipal, AdObjectType.WellKnownSecurityPrincipal}
         Dlg.AllowDomainChange = False
         Dlg.DefaultDomain = Domain
         ' Password is passed only together with a non-empty Username.

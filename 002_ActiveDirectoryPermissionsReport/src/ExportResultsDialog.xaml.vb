@@ -74,7 +74,7 @@ Public Class ExportResultsDialog
                 OnlyShowObjectPathOnceChk.Visibility = Windows.Visibility.Collapsed
                 ColourPermissionsChk.Visibility = Windows.Visibility.Collapsed
 
-            Case ResultsExporter.ExportFileFormat.XLSX
+            Case ResultsExporter.ExportFileFormat.Excel
 
                 TitleImg.Source = New BitmapImage(New Uri("\..\Images\xls_48.png", UriKind.Relative))
                 TitleLbl.Text = "Export Results To XLSX File"
@@ -87,9 +87,15 @@ Public Class ExportResultsDialog
                 TitleImg.Source = New BitmapImage(New Uri("\..\Images\html_file_48.png", UriKind.Relative))
                 TitleLbl.Text = "Export Results To HTML File"
                 IncludeHeadersChk.Visibility = Windows.Visibility.Collapsed
-                GroupLeafObjectsChk.Visibility = Windows.Visibility.Collapsed
-                PermissionsInSeparateNodeChk.Visibility = Windows.Visibility.Collapsed
                 GroupMembersOnSeparateSheetChk.Visibility = Windows.Visibility.Collapsed
+                ' The tree layout is offered only for exports made here; the command line
+                ' program writes the table. The two node options apply to the tree only.
+                If Me.CommandLineConfigMode Then
+                    GroupLeafObjectsChk.Visibility = Windows.Visibility.Collapsed
+                    PermissionsInSeparateNodeChk.Visibility = Windows.Visibility.Collapsed
+                Else
+                    TreeLayoutChk.Visibility = Windows.Visibility.Visible
+                End If
 
         End Select
 
@@ -208,7 +214,7 @@ Public Class ExportResultsDialog
                 _Exporter.Settings.IncludeHeaders = IncludeHeadersChk.IsChecked
                 Dialog.Filter = "CSV Files (*.csv)|*.csv"
 
-            Case ResultsExporter.ExportFileFormat.XLSX
+            Case ResultsExporter.ExportFileFormat.Excel
 
                 Dialog.Filter = "Excel Files (*.xlsx)|*.xlsx"
                 _Exporter.Settings.CombineSimilarPermissions = CombinePermissionsChk.IsChecked
@@ -220,6 +226,7 @@ Public Class ExportResultsDialog
             Case ResultsExporter.ExportFileFormat.HTML
 
                 Dialog.Filter = "HTML Files (*.html)|*.html"
+                _IsTableFormat = Not TreeLayoutChk.IsChecked
                 _Exporter.Settings.UseColours = ColourPermissionsChk.IsChecked
                 _Exporter.Settings.CombineSimilarPermissions = CombinePermissionsChk.IsChecked
                 _Exporter.Settings.IncludeReportDetails = IncludeMetaDataChk.IsChecked
@@ -293,7 +300,7 @@ Public Class ExportResultsDialog
                 ' back to a String here.
                 _Exporter.ExportToCsv(CStr(FilePath))
 
-            ElseIf Me.ExportFormat = ResultsExporter.ExportFileFormat.XLSX Then
+            ElseIf Me.ExportFormat = ResultsExporter.ExportFileFormat.Excel Then
 
                 _Exporter.ExportToXlsx(CStr(FilePath))
 

@@ -24,7 +24,7 @@ Partial Public Class MainWindow
 
             ' This is not a background thread, so the process stays alive until RunReport returns.
             ' Closing the window calls _Reporter.Cancel.
-            Dim reportThread As New Threading.Thread(AddressOf RunReport)
+            Dim reportThread As New System.Threading.Thread(AddressOf RunReport)
             reportThread.Name = "RUN_REPORT_THREAD"
             StatusLbl.Text = "Running report..."
             ResultsLbl.Text = "Running Report"
@@ -48,7 +48,7 @@ Partial Public Class MainWindow
             ' Failures while remembering paths or domains are only logged, so the report still
             ' runs.
             Try
-                If (reportSettings.RootType = ReportSettings.ReportRootType.DomainObjects) AndAlso SpecificObjectRadio.IsChecked Then
+                If (reportSettings.RootType = ReportSettings.ReportRootType.Domain) AndAlso SpecificObjectRadio.IsChecked Then
                     'If the specified root path is not in the list of remembered paths then save it now
                     If Core.AddPathToRememberedList(reportSettings.Domain, SpecificObjectPathCombo.Text) Then
                         Core.SaveRememberedPaths()
@@ -353,11 +353,11 @@ Partial Public Class MainWindow
     Private Sub XamRibbonWindow_Loaded(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles Me.Loaded
         Try
             ' The name makes this thread identifiable next to the report and domain threads.
-            Threading.Thread.CurrentThread.Name = "USER_INTERFACE_THREAD"
+            System.Threading.Thread.CurrentThread.Name = "USER_INTERFACE_THREAD"
 
             'Check whether they have standard edition installed
             Try
-                If Standard.Keys.IsValidProductKeyInstalled() Then Core.Activated = True
+                If Prinovan.ActiveDirectory.Permissions.Standard.Keys.IsValidProductKeyInstalled() Then Core.Activated = True
             Catch ex As Exception
                 'Log only - the window is not shown yet so message boxes would show up behind it
                 Log.WriteDebugEntry("Error validating product key installation: " & ex.Message)
@@ -473,7 +473,7 @@ Partial Public Class MainWindow
 
             'Even if we load the domain from the defaults file show a list of domains in case they want to change it
             If Core.RememberedDomains.Count = 0 Then
-                Dim loadDomainListThread As New Threading.Thread(AddressOf LoadDomains)
+                Dim loadDomainListThread As New System.Threading.Thread(AddressOf LoadDomains)
                 loadDomainListThread.IsBackground = True
                 loadDomainListThread.Name = "LOAD_DOMAINS_THREAD"
                 loadDomainListThread.Start()
@@ -515,7 +515,7 @@ Partial Public Class MainWindow
             'Do this first to make sure we have column objects to work with next
             For Each column In TableViewColumn.AllColumns
                 Select Case column.Type
-                    Case ResultsExporter.ColumnType.AllowDenyMode
+                    Case ResultsExporter.ColumnType.AllowDeny
                         ' FindResource throws if a key is missing. The catch below then ends the
                         ' loop, and the remaining columns keep their previous Column.
                         column.Column = FindResource("AllowDenyCol")

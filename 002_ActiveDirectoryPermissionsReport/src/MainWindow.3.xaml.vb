@@ -551,7 +551,7 @@ Partial Public Class MainWindow
         If Not _ProgramChangingUpdateChk Then
             Try
                 ' IsChecked is a Nullable(Of Boolean), and it is saved as is.
-                SettingsEditor.SaveSingleValue("CheckForUpdates", CheckForUpdatesOnLaunchChk.IsChecked)
+                SettingsEditor.SaveSingleValue("CheckForUpdates", CBool(CheckForUpdatesOnLaunchChk.IsChecked))
                 CheckForUpdatesOnLaunch = CheckForUpdatesOnLaunchChk.IsChecked
             Catch ex As Exception
                 MessageBox.Show("Error saving CheckForUpdates value to registry: " & ex.Message, "Error Saving Setting", MessageBoxButton.OK, MessageBoxImage.Error)

@@ -38,7 +38,7 @@ Partial Public Class MainWindow
         'Spins up a dedicated thread to check whether updates are available
 
         'Debug logging will be handled on the thread
-        Dim UpdateThread As New Threading.Thread(AddressOf CheckForUpdates)
+        Dim UpdateThread As New System.Threading.Thread(AddressOf CheckForUpdates)
         UpdateThread.IsBackground = True
         UpdateThread.Name = "UPDATE_CHECK_THREAD"
         UpdateThread.Start(Silent)
@@ -150,7 +150,7 @@ Partial Public Class MainWindow
 
         If Not Core.CheckActivation() Then Exit Sub
 
-        ExportResults(ResultsExporter.ExportFileFormat.XLSX)
+        ExportResults(ResultsExporter.ExportFileFormat.Excel)
 
     End Sub
 
@@ -310,11 +310,11 @@ Partial Public Class MainWindow
                         End If
                     End If
 
-                Case ReportSettings.ReportRootType.GroupPolicy
+                Case ReportSettings.ReportRootType.GPO
                     GroupPolicyRadio.IsChecked = True
 
 
-                Case ReportSettings.ReportRootType.CustomPath
+                Case ReportSettings.ReportRootType.Custom
                     CustomRootRadio.IsChecked = True
 
                     CustomPathCombo.Text = Settings.RootDn
@@ -469,7 +469,7 @@ Partial Public Class MainWindow
         CancelTableLoadBtn.Visibility = Windows.Visibility.Visible
         CancelTableLoadBtn.IsEnabled = True
 
-        Dim StartLoadThread As New Threading.Thread(AddressOf LoadTableView)
+        Dim StartLoadThread As New System.Threading.Thread(AddressOf LoadTableView)
         StartLoadThread.IsBackground = True
         StartLoadThread.Name = "LOAD_TABLE_THREAD"
 

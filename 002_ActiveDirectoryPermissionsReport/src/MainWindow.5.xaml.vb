@@ -158,7 +158,7 @@ Partial Public Class MainWindow
             Try
                 ' Parsing happens before the window is created, so a file that cannot be read
                 ' never opens an editor.
-                Dim config = Standard.CommandLineConfig.LoadFromFile(d.FileName)
+                Dim config = Prinovan.ActiveDirectory.Permissions.Standard.CommandLineConfig.LoadFromFile(d.FileName)
                 Dim w As New EditCmdLineConfigWindow
                 w.CmdFile = config
                 w.Show()

@@ -187,7 +187,7 @@ Partial Public Class MainWindow
         ' Group policy is tested first and takes no root DN, server or child options. Any child or
         ' path choices still showing in the window are left out.
         If GroupPolicyRadio.IsChecked = True Then
-            S.RootType = ReportSettings.ReportRootType.GroupPolicy
+            S.RootType = ReportSettings.ReportRootType.GPO
         ElseIf CustomRootRadio.IsChecked = True Then
             S.RootType = ReportSettings.ReportRootType.Custom
             S.LdapServer = CustomLdapServerBox.Text
@@ -213,7 +213,7 @@ Partial Public Class MainWindow
             End If
         Else
             ' Default is the fallback when neither group policy nor custom is checked.
-            S.RootType = ReportSettings.ReportRootType.Default
+            S.RootType = ReportSettings.ReportRootType.Domain
             ' For the entire domain, no RootDn is set, and the child-object options are ignored.
             If SpecificObjectRadio.IsChecked = True Then
                 S.RootDn = SpecificObjectPathCombo.Text

@@ -46,20 +46,20 @@ Public Class ReportSettingsSummaryWindow
                     Else
                         Me.RootLbl.Text = Me.Report.Settings.RootDn
                     End If
-                Case ReportSettings.ReportRootType.SystemGpoContainer
+                Case ReportSettings.ReportRootType.GPO
                     Me.GpoRadio.IsChecked = True
                     Me.RootLbl.Text = "System GPO Container"
                     ' The depth block below skips the GPO root, so this is the only place its
                     ' scope radio gets set.
                     Me.AllChildrenRadio.IsChecked = True
-                Case ReportSettings.ReportRootType.CustomRoot
+                Case ReportSettings.ReportRootType.Custom
                     Me.CustomRadio.IsChecked = True
                     Me.RootLbl.Text = Me.Report.Settings.RootDn
             End Select
 
             ' ExcludeChildrenAfterLevel is tested first. If both depth flags are set, the level
             ' limit is what is shown.
-            If Me.Report.Settings.RootType <> ReportSettings.ReportRootType.SystemGpoContainer Then
+            If Me.Report.Settings.RootType <> ReportSettings.ReportRootType.GPO Then
                 'SGPO container only looks at permissions on the top level  item
                 'Limit the depth of the report
                 If Me.Report.Settings.ExcludeChildrenAfterLevel = True Then

@@ -71,6 +71,19 @@ Public Class SelectADObjectDialog
 
 
     ''' <summary>
+    ''' OK opens the browser of the option chosen with the radio buttons, which returns the
+    ''' choice the same way as its own button.
+    ''' </summary>
+    Private Sub OKBtn_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles OKBtn.Click
+        If AccountsRadio.IsChecked Then
+            BrowseAccountsBtn_Click(sender, e)
+        Else
+            BrowseOUsBtn_Click(sender, e)
+        End If
+    End Sub
+
+
+    ''' <summary>
     ''' The user wants to manually select a user, therefore we'll show our
     ''' Select AD Object Dialog to allow the user to select an account
     ''' </summary>

@@ -246,8 +246,8 @@ Public Class SelectFilterDialog
         Try
             ' The clicked item is selected before the context menu opens, so Edit and Delete act
             ' on it. If that fails, the previous selection stays.
-            Dim treeViewItem As TreeViewItem = Prinovan.WpfCommon.UiHelpers.VisualUpwardSearch(Of TreeViewItem)(DirectCast(e.OriginalSource, DependencyObject))
-            treeViewItem.IsSelected = True
+            Dim listBoxItem As ListBoxItem = Prinovan.WpfCommon.UiHelpers.VisualUpwardSearch(Of ListBoxItem)(DirectCast(e.OriginalSource, DependencyObject))
+            listBoxItem.IsSelected = True
         Catch ex As Exception
             MessageBox.Show("Failed to locate item that was clicked due to the following error: " & ex.Message, "Error Locating Selected Item", MessageBoxButton.OK, MessageBoxImage.Error)
         End Try
