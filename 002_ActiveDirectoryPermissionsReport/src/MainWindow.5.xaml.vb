@@ -49,7 +49,11 @@ Partial Public Class MainWindow
                     Try
                         If _ResultsSet.Results IsNot Nothing Then
                             For i As Integer = 0 To _ResultsSet.Results.Count - 1
-                                _TreeResults.Add(RecursiveLoadTreeItems(_ResultsSet.Results(i), Nothing))
+                                ' Child objects are added after each node is made, so leaf objects
+                                ' are grouped once the whole branch is loaded.
+                                Dim rootNode = RecursiveLoadTreeItems(_ResultsSet.Results(i), Nothing)
+                                If Core.LeafObjectsInSeparateTreeNode Then AddLeafParentNodes(rootNode)
+                                _TreeResults.Add(rootNode)
                             Next
 
                             'Don't populate table data here, user needs to set some settings to do that
