@@ -1,4 +1,0 @@
-Partial Public Class MainWindow
-    Inherits Infragistics.Windows.Ribbon.XamRibbonWindow
-
-End Class
