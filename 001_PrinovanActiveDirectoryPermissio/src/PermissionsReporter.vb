@@ -620,7 +620,7 @@ Public Class PermissionsReporter
             Dim TempAce As New PermissionEntry
             TempAce.Principal.SidString = ObjectSecurityInfo.GetOwner(GetType(SecurityIdentifier)).Value
 
-            LookupSidDetails(TempAce, ADObject.DistinguishedName, False, Nothing)
+            LookupSidDetails(TempAce, ADObject.DistinguishedName, False, New List(Of String))
 
             ADObject.Owner = TempAce.Principal
         Catch ex As Exception
@@ -1965,9 +1965,9 @@ Public Class PermissionsReporter
                                     Dim CurrentDomain As Domain = Nothing
                                     Try
                                         If String.IsNullOrEmpty(_CurrentSettings.Username) Then
-                                            CurrentDomain = Domain.GetDomain(New DirectoryContext(DirectoryContextType.Domain, CurrentDomainDetails.DomainName))
+                                            CurrentDomain = System.DirectoryServices.ActiveDirectory.Domain.GetDomain(New DirectoryContext(DirectoryContextType.Domain, CurrentDomainDetails.DomainName))
                                         Else
-                                            CurrentDomain = Domain.GetDomain(New DirectoryContext(DirectoryContextType.Domain, CurrentDomainDetails.DomainName, _CurrentSettings.Username, _CurrentSettings.Password))
+                                            CurrentDomain = System.DirectoryServices.ActiveDirectory.Domain.GetDomain(New DirectoryContext(DirectoryContextType.Domain, CurrentDomainDetails.DomainName, _CurrentSettings.Username, _CurrentSettings.Password))
                                         End If
 
                                         CurrentDomainDetails.Flags = DomainContactType.ByDomainName
