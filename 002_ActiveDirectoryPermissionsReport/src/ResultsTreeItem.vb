@@ -7,8 +7,7 @@ Imports Prinovan.WpfCommon
 
 ''' <summary>
 ''' A node of the results tree. Permission and group member nodes are also the rows of the table
-''' view, whose columns bind to the properties named after ResultsExporter.ColumnType. A node made
-''' for a result still being reported follows the result's events, which arrive on the report
+''' view. A node made for a result still being reported follows the result's events, which arrive on the report
 ''' thread and are handled on the UI thread.
 ''' </summary>
 Public Class ResultsTreeItem
@@ -184,9 +183,9 @@ Public Class ResultsTreeItem
                 Case TreeItemType.ChildLeafObjectsNode
                     Return "Users, computers, groups and contacts"
                 Case TreeItemType.PermissionsNode
-                    Return PrincipalName & " - " & AllowDeny & ": " & Permissions
+                    Return PermissionData.Principal.DomainAndUsername & " - " & PermissionData.AllowOrDenyDisplayText & ": " & PermissionData.PermissionsDisplayText
                 Case TreeItemType.GroupMemberNode
-                    Return PrincipalName & " (" & GroupMemberData.MembershipType.ToString & " member of " & FromGroup & ")"
+                    Return PermissionData.Principal.DomainAndUsername & " (" & GroupMemberData.MembershipType.ToString & " member of " & FromGroup & ")"
                 Case Else
                     Return "Error"
             End Select
@@ -227,56 +226,6 @@ Public Class ResultsTreeItem
 
 #End Region
 
-#Region "Table view columns"
-
-    Public ReadOnly Property ObjectPath As String
-        Get
-            Return ADObjectData?.DisplayPathReversed
-        End Get
-    End Property
-
-    Public ReadOnly Property ObjectType As String
-        Get
-            Return ADObjectData?.TypeDisplayText
-        End Get
-    End Property
-
-    Public ReadOnly Property ObjectOwner As String
-        Get
-            Return ADObjectData?.OwnerDisplayName
-        End Get
-    End Property
-
-    Public ReadOnly Property AllowDeny As String
-        Get
-            Return PermissionData?.AllowOrDenyDisplayText
-        End Get
-    End Property
-
-    Public ReadOnly Property PrincipalName As String
-        Get
-            Return PermissionData?.Principal?.DomainAndUsername
-        End Get
-    End Property
-
-    Public ReadOnly Property PrincipalDisplayName As String
-        Get
-            Return PermissionData?.Principal?.DisplayName
-        End Get
-    End Property
-
-    Public ReadOnly Property PrincipalType As String
-        Get
-            Return PermissionData?.Principal?.TypeDisplayName
-        End Get
-    End Property
-
-    Public ReadOnly Property PrincipalSid As String
-        Get
-            Return PermissionData?.Principal?.SidString
-        End Get
-    End Property
-
     ''' <summary>
     ''' The group a group member row comes from; empty on the group's own row.
     ''' </summary>
@@ -285,31 +234,5 @@ Public Class ResultsTreeItem
             Return GroupMemberData?.ParentGroupName
         End Get
     End Property
-
-    Public ReadOnly Property Inherited As String
-        Get
-            Return PermissionData?.IsInheritedDisplayText
-        End Get
-    End Property
-
-    Public ReadOnly Property ApplyTo As String
-        Get
-            Return PermissionData?.ApplyToDisplayText
-        End Get
-    End Property
-
-    Public ReadOnly Property ApplyToDirectChildrenOnly As String
-        Get
-            Return PermissionData?.ApplyToDirectChildrenOnly.ToString
-        End Get
-    End Property
-
-    Public ReadOnly Property Permissions As String
-        Get
-            Return PermissionData?.PermissionsDisplayText
-        End Get
-    End Property
-
-#End Region
 
 End Class

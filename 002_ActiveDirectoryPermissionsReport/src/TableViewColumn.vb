@@ -1,10 +1,10 @@
 Imports System.ComponentModel
 Imports System.Windows.Controls
+Imports System.Windows.Data
 Imports Prinovan.ActiveDirectory.Permissions
 
 ''' <summary>
-''' A column of the results table view. AllColumns holds every column in display order; each
-''' column's property path on ResultsTreeItem is the name of its ColumnType.
+''' A column of the results table view. AllColumns holds every column in display order.
 ''' </summary>
 Public Class TableViewColumn
     Implements INotifyPropertyChanged
@@ -63,12 +63,11 @@ Public Class TableViewColumn
     End Sub
 
     ''' <summary>
-    ''' Returns the ResultsTreeItem property shown under the header, or Nothing if no column has
-    ''' that header.
+    ''' Returns the path of the ResultsTreeItem property that the column with this header shows,
+    ''' or Nothing if no column has that header.
     ''' </summary>
     Public Shared Function GetPropertyPathFromHeader(Header As String) As String
         Dim column = AllColumns.Find(Function(c) c.Header = Header)
-        If column Is Nothing Then Return Nothing
-        Return column.Type.ToString
+        Return TryCast(column?.Column?.DisplayMemberBinding, Binding)?.Path?.Path
     End Function
 End Class
