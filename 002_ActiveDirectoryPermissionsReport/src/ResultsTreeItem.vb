@@ -77,21 +77,19 @@ Public Class ResultsTreeItem
     ''' </summary>
     Public Sub AddPermissionsNodes()
         If NodeType <> TreeItemType.ADObject OrElse ADObjectData Is Nothing OrElse ADObjectData.ACL Is Nothing Then Return
+        Dim permissions = ADObjectData.ACL.Where(Function(p) p.FilterState <> FilterDefinition.FilterStatus.DoesNotMatchFilter).ToList
+        If permissions.Count = 0 Then Return
 
         Dim target = Children
-        If Core.PermissionsInSeparateTreeNode AndAlso ADObjectData.ACL.Count > 0 Then
+        If Core.PermissionsInSeparateTreeNode Then
             Dim holder As New ResultsTreeItem With {.NodeType = TreeItemType.PermissionsParentNode, .ADObjectData = ADObjectData, .Parent = Me,
                                                     .Children = New SortableObservableCollection(Of ResultsTreeItem)}
             Children.Insert(0, holder)
             target = holder.Children
         End If
 
-        Dim index = 0
-        For Each permission In ADObjectData.ACL
-            If permission.FilterState <> FilterDefinition.FilterStatus.DoesNotMatchFilter Then
-                target.Insert(index, CreatePermissionNode(permission))
-                index += 1
-            End If
+        For i = 0 To permissions.Count - 1
+            target.Insert(i, CreatePermissionNode(permissions(i)))
         Next
     End Sub
 
@@ -99,8 +97,12 @@ Public Class ResultsTreeItem
         Dim node As New ResultsTreeItem With {.NodeType = TreeItemType.PermissionsNode, .ADObjectData = ADObjectData, .PermissionData = Permission, .Parent = Me,
                                               .Children = New SortableObservableCollection(Of ResultsTreeItem)}
         If Permission.Principal IsNot Nothing AndAlso Permission.Principal.GroupMembers IsNot Nothing Then
+            ' Copying an entry copies its principal's member list, so the list is copied once
+            ' here rather than once per member.
+            Dim memberTemplate = Permission.Copy
+            memberTemplate.Principal = Nothing
             For Each member In Permission.Principal.GroupMembers
-                Dim memberPermission = Permission.Copy
+                Dim memberPermission = memberTemplate.Copy
                 memberPermission.Principal = member.Principal
                 node.Children.Add(New ResultsTreeItem With {.NodeType = TreeItemType.GroupMemberNode, .ADObjectData = ADObjectData, .PermissionData = memberPermission,
                                                             .GroupMemberData = member, .Parent = node, .Children = New SortableObservableCollection(Of ResultsTreeItem)})
