@@ -103,7 +103,7 @@ Partial Public Class MainWindow
 
             End If
         Else
-            ' Default is the fallback when neither group policy nor custom is checked.
+            ' Domain is the fallback when neither group policy nor custom is checked.
             S.RootType = ReportSettings.ReportRootType.Domain
             ' For the entire domain, no RootDn is set, and the child-object options are ignored.
             If SpecificObjectRadio.IsChecked = True Then
