@@ -68,9 +68,13 @@ Namespace Infragistics.Windows.Ribbon
         End Property
     End Class
 
-    ''' <summary>The application menu; its items are ButtonTools.</summary>
+    ''' <summary>The application menu; its items are ButtonTools. A click on one closes the menu.</summary>
     Public Class ApplicationMenu
         Inherits WpfRibbon.RibbonApplicationMenu
+
+        Public Sub New()
+            Me.AddHandler(Primitives.ButtonBase.ClickEvent, New RoutedEventHandler(Sub() IsDropDownOpen = False))
+        End Sub
     End Class
 
     ''' <summary>A ribbon tab; its items are RibbonGroups.</summary>
