@@ -3,7 +3,6 @@
 ' framework's System.Windows.Controls.Ribbon and plain WPF controls.
 Imports System.Windows
 Imports System.Windows.Controls
-Imports System.Windows.Data
 Imports System.Windows.Media
 Imports WpfRibbon = System.Windows.Controls.Ribbon
 
@@ -16,45 +15,38 @@ Namespace Infragistics.Windows.Ribbon
         Inherits Window
     End Class
 
-    ''' <summary>Shows the Ribbon at the top, the StatusBar at the bottom and the Content between them.</summary>
+    ''' <summary>Lays out the Ribbon at the top, the StatusBar at the bottom and the content between them.</summary>
     Public Class RibbonWindowContentHost
-        Inherits ContentControl
+        Inherits DockPanel
 
-        Public Shared ReadOnly RibbonProperty As DependencyProperty = DependencyProperty.Register("Ribbon", GetType(XamRibbon), GetType(RibbonWindowContentHost))
-        Public Shared ReadOnly StatusBarProperty As DependencyProperty = DependencyProperty.Register("StatusBar", GetType(Object), GetType(RibbonWindowContentHost))
+        Private _Ribbon As XamRibbon
+        Private _StatusBar As UIElement
 
         Public Property Ribbon As XamRibbon
             Get
-                Return DirectCast(GetValue(RibbonProperty), XamRibbon)
+                Return _Ribbon
             End Get
             Set(value As XamRibbon)
-                SetValue(RibbonProperty, value)
+                _Ribbon = value
+                DockChild(value, System.Windows.Controls.Dock.Top)
             End Set
         End Property
 
-        Public Property StatusBar As Object
+        Public Property StatusBar As UIElement
             Get
-                Return GetValue(StatusBarProperty)
+                Return _StatusBar
             End Get
-            Set(value As Object)
-                SetValue(StatusBarProperty, value)
+            Set(value As UIElement)
+                _StatusBar = value
+                DockChild(value, System.Windows.Controls.Dock.Bottom)
             End Set
         End Property
 
-        Public Sub New()
-            Dim dock As New FrameworkElementFactory(GetType(DockPanel))
-            dock.AppendChild(Part("Ribbon", System.Windows.Controls.Dock.Top))
-            dock.AppendChild(Part("StatusBar", System.Windows.Controls.Dock.Bottom))
-            dock.AppendChild(Part("Content", Nothing))
-            Template = New ControlTemplate(GetType(RibbonWindowContentHost)) With {.VisualTree = dock}
+        ' Docked children go first, so the content, added last, fills the space left between them.
+        Private Sub DockChild(element As UIElement, side As Dock)
+            SetDock(element, side)
+            Children.Insert(0, element)
         End Sub
-
-        Private Shared Function Part(propertyName As String, dockTo As Dock?) As FrameworkElementFactory
-            Dim presenter As New FrameworkElementFactory(GetType(ContentPresenter))
-            presenter.SetBinding(ContentPresenter.ContentProperty, New Binding(propertyName) With {.RelativeSource = RelativeSource.TemplatedParent})
-            If dockTo.HasValue Then presenter.SetValue(DockPanel.DockProperty, dockTo.Value)
-            Return presenter
-        End Function
     End Class
 
     ''' <summary>The ribbon. Its Tabs are its items; ApplicationMenu is the framework ribbon's own.</summary>
