@@ -3,6 +3,7 @@
 ' framework's System.Windows.Controls.Ribbon and plain WPF controls.
 Imports System.Windows
 Imports System.Windows.Controls
+Imports System.Windows.Documents
 Imports System.Windows.Media
 Imports WpfRibbon = System.Windows.Controls.Ribbon
 
@@ -100,8 +101,9 @@ Namespace Infragistics.Windows.Ribbon
     Public Class ComboEditorTool
         Inherits ComboBox
 
-        Public Shared ReadOnly NullTextProperty As DependencyProperty = DependencyProperty.Register("NullText", GetType(String), GetType(ComboEditorTool),
-            New PropertyMetadata(String.Empty, Sub(d, e) DirectCast(d, ComboEditorTool).ShowNullText()))
+        Public Shared ReadOnly NullTextProperty As DependencyProperty = DependencyProperty.Register("NullText", GetType(String), GetType(ComboEditorTool), New PropertyMetadata(String.Empty))
+
+        Private _Hint As NullTextAdorner
 
         Public Property NullText As String
             Get
@@ -114,23 +116,36 @@ Namespace Infragistics.Windows.Ribbon
 
         Public Sub New()
             IsEditable = True
-            AddHandler Loaded, Sub() ShowNullText()
+            AddHandler Loaded, Sub()
+                                   If _Hint IsNot Nothing Then Return
+                                   _Hint = New NullTextAdorner(Me)
+                                   AdornerLayer.GetAdornerLayer(Me)?.Add(_Hint)
+                               End Sub
         End Sub
 
         Protected Overrides Sub OnPropertyChanged(e As DependencyPropertyChangedEventArgs)
             MyBase.OnPropertyChanged(e)
-            If e.Property Is TextProperty Then ShowNullText()
+            If (e.Property Is TextProperty OrElse e.Property Is NullTextProperty) AndAlso _Hint IsNot Nothing Then _Hint.InvalidateVisual()
         End Sub
 
-        ' The hint is painted as the background of the empty box and removed once there is text.
-        Private Sub ShowNullText()
-            If String.IsNullOrEmpty(Text) AndAlso Not String.IsNullOrEmpty(NullText) Then
-                Dim hint As New TextBlock With {.Text = NullText, .Foreground = Brushes.Gray, .Margin = New Thickness(3, 0, 0, 0)}
-                Background = New VisualBrush(hint) With {.Stretch = Stretch.None, .AlignmentX = AlignmentX.Left}
-            Else
-                ClearValue(BackgroundProperty)
-            End If
-        End Sub
+        ' Drawn above the box, whose own template would hide anything painted beneath its text.
+        Private Class NullTextAdorner
+            Inherits Adorner
+
+            Public Sub New(box As ComboEditorTool)
+                MyBase.New(box)
+                IsHitTestVisible = False
+            End Sub
+
+            Protected Overrides Sub OnRender(dc As DrawingContext)
+                Dim box = DirectCast(AdornedElement, ComboEditorTool)
+                If Not String.IsNullOrEmpty(box.Text) OrElse String.IsNullOrEmpty(box.NullText) Then Return
+                Dim hint As New FormattedText(box.NullText, Globalization.CultureInfo.CurrentCulture, box.FlowDirection,
+                                              New Typeface(box.FontFamily, box.FontStyle, box.FontWeight, box.FontStretch), box.FontSize, Brushes.Gray,
+                                              VisualTreeHelper.GetDpi(box).PixelsPerDip)
+                dc.DrawText(hint, New Point(box.Padding.Left + 3, (box.ActualHeight - hint.Height) / 2))
+            End Sub
+        End Class
     End Class
 
 End Namespace
