@@ -35,115 +35,6 @@ Partial Public Class MainWindow
     Private _LastDirection As ListSortDirection = ListSortDirection.Ascending
 #End Region
 
-    Friend WithEvents MainRibbon As XamRibbon
-    Friend WithEvents OpenAdprAppMenuBtn As ButtonTool
-    Friend WithEvents LoadSettingsAppMenuBtn As ButtonTool
-    Friend WithEvents ExportSettingsAppMenuBtn As ButtonTool
-    Friend WithEvents ExitBtn As ButtonTool
-    Friend WithEvents AppMenuOptionsBtn As ButtonTool
-    Friend WithEvents ReportRibbonTab As RibbonTabItem
-    Friend WithEvents RunReportRibbonGroup As RibbonGroup
-    Friend WithEvents StartReportBtn As ButtonTool
-    Friend WithEvents CancelReportBtn As ButtonTool
-    Friend WithEvents DomainCombo As ComboEditorTool
-    Friend WithEvents AltCredentialsBtn As ButtonTool
-    Friend WithEvents DomainObjectsRadio As RadioButtonTool
-    Friend WithEvents GroupPolicyRadio As RadioButtonTool
-    Friend WithEvents CustomRootRadio As RadioButtonTool
-    Friend WithEvents SelectFilterBtn As ButtonTool
-    Friend WithEvents RefineResultsBtn As ButtonTool
-    Friend WithEvents GetGroupMembersChk As CheckBoxTool
-    Friend WithEvents GetNestedGroupMembersChk As CheckBoxTool
-    Friend WithEvents GetPrimaryGroupMembersChk As CheckBoxTool
-    Friend WithEvents GetOwnersChk As CheckBoxTool
-    Friend WithEvents GetDisplayNamesChk As CheckBoxTool
-    Friend WithEvents ImportExportRibbonTab As RibbonTabItem
-    Friend WithEvents LoadReportBtn As ButtonTool
-    Friend WithEvents ExportCsvBtn As ButtonTool
-    Friend WithEvents ExportHtmlBtn As ButtonTool
-    Friend WithEvents ExportXlsxBtn As ButtonTool
-    Friend WithEvents ExportAdprBtn As ButtonTool
-    Friend WithEvents ImportReportSettingsRibbonBtn As ButtonTool
-    Friend WithEvents ExportReportSettingsRibbonBtn As ButtonTool
-    Friend WithEvents CmdLineRibbonTab As RibbonTabItem
-    Friend WithEvents CreateCmdLineBtn As ButtonTool
-    Friend WithEvents EditCmdLineBtn As ButtonTool
-    Friend WithEvents CmdLineHelpBtn As ButtonTool
-    Friend WithEvents UpgradeRibbonTab As RibbonTabItem
-    Friend WithEvents PurchaseBtn As ButtonTool
-    Friend WithEvents ActivateBtn As ButtonTool
-    Friend WithEvents CheckForUpdatesBtn As ButtonTool
-    Friend WithEvents ConfigProxyBtn As ButtonTool
-    Friend WithEvents CheckForUpdatesOnLaunchChk As CheckBoxTool
-    Friend WithEvents FeedbackBtn As ButtonTool
-    Friend WithEvents AboutBtn As ButtonTool
-    Friend WithEvents SelectPathPanel As System.Windows.Controls.StackPanel
-    Friend WithEvents EntireDomainRadio As System.Windows.Controls.RadioButton
-    Friend WithEvents DomainImage As System.Windows.Controls.Image
-    Friend WithEvents SpecificObjectRadio As System.Windows.Controls.RadioButton
-    Friend WithEvents BrowseOUBtn As System.Windows.Controls.Button
-    Friend WithEvents OuImage As System.Windows.Controls.Image
-    Friend WithEvents SpecificObjectPathCombo As System.Windows.Controls.ComboBox
-    Friend WithEvents IncludeChildObjectsRadio As System.Windows.Controls.RadioButton
-    Friend WithEvents DoNotIncludeChildObjectsRadio As System.Windows.Controls.RadioButton
-    Friend WithEvents OnlyIncludeChildLevelRadio As System.Windows.Controls.RadioButton
-    Friend WithEvents MaxChildLimitBox As System.Windows.Controls.TextBox
-    Friend WithEvents SelectCustomPathPanel As System.Windows.Controls.StackPanel
-    Friend WithEvents CustomPathCombo As System.Windows.Controls.ComboBox
-    Friend WithEvents CustomIncludeChildRadio As System.Windows.Controls.RadioButton
-    Friend WithEvents CustomDoNotIncludeChildRadio As System.Windows.Controls.RadioButton
-    Friend WithEvents CustomOnlyIncludeChildLevelRadio As System.Windows.Controls.RadioButton
-    Friend WithEvents CustomMaxSubLevelBox As System.Windows.Controls.TextBox
-    Friend WithEvents CustomLdapServerBox As System.Windows.Controls.TextBox
-    Friend WithEvents SeparatorBorder As System.Windows.Controls.Border
-    Friend WithEvents ResultsLbl As System.Windows.Controls.TextBlock
-    Friend WithEvents MainProgBar As System.Windows.Controls.ProgressBar
-    Friend WithEvents CancelBtn As System.Windows.Controls.Button
-    Friend WithEvents ViewSettingsForCurrentResultsLnk As System.Windows.Documents.Hyperlink
-    Friend WithEvents TreeTab As System.Windows.Controls.TabItem
-    Friend WithEvents ResultsTreeView As System.Windows.Controls.TreeView
-    Friend WithEvents TreeViewContextMenu As System.Windows.Controls.ContextMenu
-    Friend WithEvents TreeCopyNameMenuItem As System.Windows.Controls.MenuItem
-    Friend WithEvents TreeCopyPathMenuItem As System.Windows.Controls.MenuItem
-    Friend WithEvents TreeCopyAccountNameMenuItem As System.Windows.Controls.MenuItem
-    Friend WithEvents TreeCopyAccountDisplayNameMenuItem As System.Windows.Controls.MenuItem
-    Friend WithEvents TreeCopySidMenuItem As System.Windows.Controls.MenuItem
-    Friend WithEvents TreeExpandAllMenuItem As System.Windows.Controls.MenuItem
-    Friend WithEvents TreeCollapseAllMenuItem As System.Windows.Controls.MenuItem
-    Friend WithEvents TreeDetailsTabControl As System.Windows.Controls.TabControl
-    Friend WithEvents TreeObjectDetailsTab As System.Windows.Controls.TabItem
-    Friend WithEvents OwnerPanel As System.Windows.Controls.WrapPanel
-    Friend WithEvents ObjectFilterWarningGrid As System.Windows.Controls.Grid
-    Friend WithEvents ExplainChildFilterLnk As System.Windows.Documents.Hyperlink
-    Friend WithEvents TreePermissionDetailsTab As System.Windows.Controls.TabItem
-    Friend WithEvents PermissionWarningLabelGrid As System.Windows.Controls.Grid
-    Friend WithEvents PermissionsListView As System.Windows.Controls.ListView
-    Friend WithEvents TreeDetailsPermissionTableColumn As System.Windows.Controls.GridViewColumn
-    Friend WithEvents TableTab As System.Windows.Controls.TabItem
-    Friend WithEvents LoadTableViewBtn As System.Windows.Controls.Button
-    Friend WithEvents CancelTableLoadBtn As System.Windows.Controls.Button
-    Friend WithEvents TableLoadProgBar As System.Windows.Controls.ProgressBar
-    Friend WithEvents TableListView As System.Windows.Controls.ListView
-    Friend WithEvents CopyObjectPathMenuItem As System.Windows.Controls.MenuItem
-    Friend WithEvents CopyAccountNameMenuItem As System.Windows.Controls.MenuItem
-    Friend WithEvents CopyAccountSIDMenuItem As System.Windows.Controls.MenuItem
-    Friend WithEvents SelectColumnsMenuItem As System.Windows.Controls.MenuItem
-    Friend WithEvents ErrorsTab As System.Windows.Controls.TabItem
-    Friend WithEvents ErrorTabHeaderLbl As System.Windows.Controls.TextBlock
-    Friend WithEvents ErrorTabCountLbl As System.Windows.Controls.TextBlock
-    Friend WithEvents ErrorCountLbl As System.Windows.Controls.TextBlock
-    Friend WithEvents WarningCountLbl As System.Windows.Controls.TextBlock
-    Friend WithEvents ExportErrorLogBtn As System.Windows.Controls.Button
-    Friend WithEvents ErrorLogListView As System.Windows.Controls.ListView
-    Friend WithEvents CopyErrorDetailsMenuItem As System.Windows.Controls.MenuItem
-    Friend WithEvents CopyErrorLdapPathMenuItem As System.Windows.Controls.MenuItem
-    Friend WithEvents ExportAllErrorsMenuItem As System.Windows.Controls.MenuItem
-    Friend WithEvents ErrorTypeCol As System.Windows.Controls.GridViewColumn
-    Friend WithEvents ErrorTimeCol As System.Windows.Controls.GridViewColumn
-    Friend WithEvents ErrorDetailsCol As System.Windows.Controls.GridViewColumn
-    Friend WithEvents ErrorLdapObjectCol As System.Windows.Controls.GridViewColumn
-    Friend WithEvents StatusLbl As System.Windows.Controls.TextBlock
-
     Public Sub New()
         InitializeComponent()
     End Sub
@@ -187,7 +78,7 @@ Partial Public Class MainWindow
         ' Group policy is tested first and takes no root DN, server or child options. Any child or
         ' path choices still showing in the window are left out.
         If GroupPolicyRadio.IsChecked = True Then
-            S.RootType = ReportSettings.ReportRootType.GroupPolicy
+            S.RootType = ReportSettings.ReportRootType.GPO
         ElseIf CustomRootRadio.IsChecked = True Then
             S.RootType = ReportSettings.ReportRootType.Custom
             S.LdapServer = CustomLdapServerBox.Text
@@ -212,8 +103,8 @@ Partial Public Class MainWindow
 
             End If
         Else
-            ' Default is the fallback when neither group policy nor custom is checked.
-            S.RootType = ReportSettings.ReportRootType.Default
+            ' Domain is the fallback when neither group policy nor custom is checked.
+            S.RootType = ReportSettings.ReportRootType.Domain
             ' For the entire domain, no RootDn is set, and the child-object options are ignored.
             If SpecificObjectRadio.IsChecked = True Then
                 S.RootDn = SpecificObjectPathCombo.Text
