@@ -1,4 +1,9 @@
 Imports Prinovan.ActiveDirectory.Permissions
+Imports Xunit
+
+' Reports on one server share the credentials registered for it, and a report that ends drops
+' them, so the tests run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
 ''' The test domain that stubs/dc/testdc.sh provisions and starts on this machine.
