@@ -117,7 +117,7 @@ Friend NotInheritable Class LdapSession
                 Try
                     Try
                         Conn.Bind(LdapConnection.Ldap_V3, Username, Password)
-                    Catch ex As LdapException When ex.ResultCode = LdapException.INVALID_CREDENTIALS AndAlso Username.Contains("") AndAlso Info.DnsName IsNot Nothing
+                    Catch ex As LdapException When ex.ResultCode = LdapException.INVALID_CREDENTIALS AndAlso Username.Contains("\") AndAlso Info.DnsName IsNot Nothing
                         ' For a server that refuses DOMAIN\user in a simple bind: the same account as user@dnsdomain.
                         Conn.Bind(LdapConnection.Ldap_V3, Username.Substring(Username.IndexOf("\"c) + 1) & "@" & Info.DnsName, Password)
                     End Try
