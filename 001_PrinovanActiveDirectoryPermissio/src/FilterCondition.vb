@@ -691,10 +691,10 @@ Public Class FilterCondition
         Return "Permission"
 
       Case FilterTargetType.PermissionDomainNameDns
-        Return "Account domain name (NetBIOS)"
+        Return "Account domain name (DNS)"
 
       Case FilterTargetType.PermissionDomainNameNetbios
-        Return "Account domain name (DNS)"
+        Return "Account domain name (NetBIOS)"
 
       Case FilterTargetType.PermissionIsInherited
         Return "Inherited"

@@ -729,38 +729,9 @@ Public Class ResultsExporter
                 ColBkgdColour = String.Empty
                 If Me.Settings.UseColours AndAlso Me.Settings.SelectedColumns(i) = ColumnType.Permissions Then
 
-                    'Figure out colour block to write out - we want to make this the highest rated permission from ANY ACE that applies to this combined entry
-
-                    'Get the most permissive permission in this combined entry as our ceiling starting point
-                    Dim MostPermissive As ActiveDirectoryRights = PermissionEntry.GetHighestRatedPermission(PermissionItem.Item1)
-
-
-                    ' Nested entries can only move the result to GenericAll, which ends the loop,
-                    ' or to GenericWrite. Entries rated 0 and read-only entries leave the value
-                    ' taken from Item1.
-                    For Each SimilarPermissionItem In PermissionItem.Item2
-                        'Get the highest rated permission for this entry
-                        Dim CurrentPermission As ActiveDirectoryRights = PermissionEntry.GetHighestRatedPermission(SimilarPermissionItem)
-
-                        If CurrentPermission <> 0 Then
-                            If CurrentPermission = ActiveDirectoryRights.GenericAll Then
-                                MostPermissive = ActiveDirectoryRights.GenericAll
-                                Exit For
-                            ElseIf CurrentPermission = ActiveDirectoryRights.GenericWrite Then
-                                MostPermissive = ActiveDirectoryRights.GenericWrite
-                            End If
-                        End If
-
-                    Next
-
-                    ' Now we know the highest permission in the group
-                    If MostPermissive = ActiveDirectoryRights.GenericAll Then
-                        'Write background colour
-                        ColBkgdColour = "bgcolor=""#FF6861"" "
-                    ElseIf MostPermissive = ActiveDirectoryRights.GenericWrite Then
-                        ColBkgdColour = "bgcolor=""#F3FC7C"" "
-                    ElseIf MostPermissive = ActiveDirectoryRights.GenericRead Then
-                        ColBkgdColour = "bgcolor=""#5FE968"" "
+                    Dim Colour As String = GetHtmlPermissionColour(PermissionItem)
+                    If Colour <> String.Empty Then
+                        ColBkgdColour = "bgcolor=""" & Colour & """ "
                     End If
                 End If
 
@@ -775,6 +746,47 @@ Public Class ResultsExporter
         Writer.WriteLine("</tr>")
 
     End Sub
+
+    ''' <summary>
+    ''' The background colour of a combined entry's permissions in the HTML exports, or an empty
+    ''' string for ratings other than GenericAll, GenericWrite or GenericRead.
+    ''' </summary>
+    Private Function GetHtmlPermissionColour(ByVal PermissionItem As Tuple(Of PermissionEntry, List(Of PermissionEntry))) As String
+        'Figure out colour block to write out - we want to make this the highest rated permission from ANY ACE that applies to this combined entry
+
+        'Get the most permissive permission in this combined entry as our ceiling starting point
+        Dim MostPermissive As ActiveDirectoryRights = PermissionEntry.GetHighestRatedPermission(PermissionItem.Item1)
+
+
+        ' Nested entries can only move the result to GenericAll, which ends the loop,
+        ' or to GenericWrite. Entries rated 0 and read-only entries leave the value
+        ' taken from Item1.
+        For Each SimilarPermissionItem In PermissionItem.Item2
+            'Get the highest rated permission for this entry
+            Dim CurrentPermission As ActiveDirectoryRights = PermissionEntry.GetHighestRatedPermission(SimilarPermissionItem)
+
+            If CurrentPermission <> 0 Then
+                If CurrentPermission = ActiveDirectoryRights.GenericAll Then
+                    MostPermissive = ActiveDirectoryRights.GenericAll
+                    Exit For
+                ElseIf CurrentPermission = ActiveDirectoryRights.GenericWrite Then
+                    MostPermissive = ActiveDirectoryRights.GenericWrite
+                End If
+            End If
+
+        Next
+
+        ' Now we know the highest permission in the group
+        If MostPermissive = ActiveDirectoryRights.GenericAll Then
+            'Write background colour
+            Return "#FF6861"
+        ElseIf MostPermissive = ActiveDirectoryRights.GenericWrite Then
+            Return "#F3FC7C"
+        ElseIf MostPermissive = ActiveDirectoryRights.GenericRead Then
+            Return "#5FE968"
+        End If
+        Return String.Empty
+    End Function
 
 #Region "WriteHtmlRecurisve"
     ''' <summary>
@@ -876,7 +888,17 @@ Public Class ResultsExporter
 
         If Root.ACL IsNot Nothing Then
             For Each PermissionItem In GetCombinedPermissions(Root.ACL)
-                Writer.WriteLine("<li>" & GetHtmlTreeEntryText(PermissionItem, Nothing, Root) & "<ul>")
+                Dim EntryText As String = GetHtmlTreeEntryText(PermissionItem, Nothing, Root)
+
+                ' Coloured as the table colours this entry's Permissions cell.
+                If Me.Settings.UseColours AndAlso Me.Settings.SelectedColumns.Contains(ColumnType.Permissions) Then
+                    Dim Colour As String = GetHtmlPermissionColour(PermissionItem)
+                    If Colour <> String.Empty Then
+                        EntryText = "<span style=""background-color:" & Colour & """>" & EntryText & "</span>"
+                    End If
+                End If
+
+                Writer.WriteLine("<li>" & EntryText & "<ul>")
 
                 For Each Member In PermissionItem.Item1.Principal.GroupMembers
                     Writer.WriteLine("<li>" & GetHtmlTreeEntryText(PermissionItem, Member, Root) & "</li>")
