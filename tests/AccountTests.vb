@@ -58,6 +58,10 @@ Public Class AccountTests
         End Using
     End Function
 
+    Private Shared Function SidOf(ByVal Dn As String) As String
+        Return AsAdministrator("ldbsearch", "-s base -b """ & Dn & """ objectSid").Split(CChar(vbLf)).First(Function(l) l.StartsWith("objectSid: ")).Substring(11)
+    End Function
+
     <Fact>
     Public Sub SalesReportNamesAccountsOwnersAndGroupMembers()
         Dim Report = RunSalesReport(SalesSettings(Children:=True))
@@ -125,7 +129,7 @@ Public Class AccountTests
             "dn: " & LoopB & vbLf & "changetype: add" & vbLf & "objectClass: group" & vbLf & "sAMAccountName: Loop B" & vbLf & "member: " & LoopA & vbLf & vbLf &
             "dn: " & LoopA & vbLf & "changetype: modify" & vbLf & "add: member" & vbLf & "member: " & LoopB & vbLf)
         Try
-            Dim SidB As String = AsAdministrator("ldbsearch", "-s base -b """ & LoopB & """ objectSid").Split(CChar(vbLf)).First(Function(l) l.StartsWith("objectSid: ")).Substring(11)
+            Dim SidB As String = SidOf(LoopB)
             AsAdministrator("samba-tool", "dsacl set --objectdn=""" & LoopA & """ --sddl=""(A;;RP;;;" & SidB & ")""")
             Dim Settings As ReportSettings = SalesSettings()
             Settings.RootDn = LoopA
@@ -138,6 +142,31 @@ Public Class AccountTests
             Assert.Empty(BAgain.GroupMembers)
         Finally
             AsAdministrator("ldbdel", """" & LoopA & """ """ & LoopB & """")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ObjectAclConditionLooksThroughMembershipThatTheReportDoesNotShow()
+        ' An OU owned by Domain Admins whose only entries are the reporter's and one for Sales
+        ' Managers, of which bob is a direct member
+        Const Vault As String = "OU=Vault,OU=IT," & TestDomain.DomainDn
+        AsAdministrator("ldbmodify", "", "dn: " & Vault & vbLf & "changetype: add" & vbLf & "objectClass: organizationalUnit" & vbLf & "nTSecurityDescriptor: O:DAG:DAD:P(A;;RPLCLORC;;;" &
+            SidOf("CN=reporter,CN=Users," & TestDomain.DomainDn) & ")(A;;RP;;;" & SidOf("CN=Sales Managers," & TestDomain.SalesDn) & ")" & vbLf)
+        Try
+            Dim Settings As ReportSettings = SalesSettings()
+            Settings.RootDn = Vault
+            Settings.GetDirectMembers = False
+            Settings.Filter = New FilterDefinition
+            Settings.Filter.ObjectConditions.Add(New FilterCondition With {.Type = FilterCondition.FilterTargetType.ObjectAcl, .Operator = FilterCondition.FilterOperator.Contains,
+                .Value = New FilterCondition With {.Type = FilterCondition.FilterTargetType.PermissionPrincipalUsername, .Operator = FilterCondition.FilterOperator.Equals, .Value = "bob", .Options = FilterCondition.FilterOption.CheckDirectGroupMembers}})
+
+            Dim Report = RunSalesReport(Settings)
+            Assert.Equal(FilterDefinition.FilterStatus.MatchesFilter, Report.Root.FilterState)
+            ' The owner, a group met nowhere in the entries, is looked up with its members too
+            Assert.Equal("CORP\Domain Admins", Report.Root.Owner.PrincipalName)
+            Assert.Empty(Report.Errors)
+        Finally
+            AsAdministrator("ldbdel", """" & Vault & """")
         End Try
     End Sub
 

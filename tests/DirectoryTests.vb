@@ -152,14 +152,21 @@ Public Class DirectoryTests
         Assert.Contains(Properties, Function(p) p.DisplayName = "sAMAccountName" AndAlso p.GUID = "3e0abfd0-126a-11d0-a060-00aa006c33ed")
         Assert.Contains(Properties, Function(p) p.DisplayName = "Personal Information  (property set)" AndAlso New Guid(p.GUID) = New Guid("77b5b886-944a-11d1-aebd-0000f80367c1"))
         Assert.Contains(ADSchemaEntry.GetAllExtendedRights(TestDomain.DomainName, TestDomain.ReporterUsername, TestDomain.ReporterPassword),
-                        Function(r) r.DisplayName = "User Force Change Password" AndAlso New Guid(r.GUID) = New Guid("00299570-246d-11d0-a768-00aa006e0529"))
+                        Function(r) r.DisplayName = "User Force Change Password" AndAlso New Guid(r.GUID) = New Guid("00299570-246d-11d0-a768-00aa006e0529") AndAlso r.Type = ADSchemaEntry.SchemaEntryType.ExtendedRight)
         Assert.Contains(ADSchemaEntry.GetAllValidatedWrites(TestDomain.DomainName, TestDomain.ReporterUsername, TestDomain.ReporterPassword),
-                        Function(w) w.DisplayName = "Validated SPN" AndAlso New Guid(w.GUID) = New Guid("f3a64788-5306-11d1-a9c5-0000f80367c1"))
+                        Function(w) w.DisplayName = "Validated SPN" AndAlso New Guid(w.GUID) = New Guid("f3a64788-5306-11d1-a9c5-0000f80367c1") AndAlso w.Type = ADSchemaEntry.SchemaEntryType.ValidatedWrite)
         Using SchemaRoot As New DirectoryEntry("LDAP://" & TestDomain.DomainName & "/" & SchemaDn)
             SchemaRoot.Username = TestDomain.ReporterUsername
             SchemaRoot.Password = TestDomain.ReporterPassword
             Assert.Contains(ADSchemaEntry.GetPropertySetMembers(SchemaRoot, "77b5b886-944a-11d1-aebd-0000f80367c1"), Function(a) a.DisplayName = "telephoneNumber")
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub GenericRightsMapToDirectoryRightsAndOtherRightsStay()
+        ' GENERIC_READ with the right to read the audit entries (SACL)
+        Assert.Equal(ActiveDirectoryRights.GenericRead Or ActiveDirectoryRights.AccessSystemSecurity,
+                     GenericPermissionsMapper.MapGenericRights(CType(&H80000000 Or ActiveDirectoryRights.AccessSystemSecurity, ActiveDirectoryRights)))
     End Sub
 
     <Theory>

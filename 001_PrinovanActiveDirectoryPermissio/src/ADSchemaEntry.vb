@@ -334,7 +334,7 @@ Public Class ADSchemaEntry
                     If Results IsNot Nothing Then
                         For Each result As SearchResult In Results
                             Dim SchemaEntry As New ADSchemaEntry
-                            SchemaEntry.Type = SchemaEntryType.PropertySet
+                            SchemaEntry.Type = SchemaEntryType.ExtendedRight
                             If result.Properties.Contains("rightsGuid") Then
                                 SchemaEntry.GUID = CStr(result.Properties("rightsGuid")(0))
                             Else
@@ -393,7 +393,7 @@ Public Class ADSchemaEntry
                     If Results IsNot Nothing Then
                         For Each result As SearchResult In Results
                             Dim SchemaEntry As New ADSchemaEntry
-                            SchemaEntry.Type = SchemaEntryType.PropertySet
+                            SchemaEntry.Type = SchemaEntryType.ValidatedWrite
                             If result.Properties.Contains("rightsGuid") Then
                                 SchemaEntry.GUID = CStr(result.Properties("rightsGuid")(0))
                             Else

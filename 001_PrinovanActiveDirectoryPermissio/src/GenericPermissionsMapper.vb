@@ -35,11 +35,10 @@ Public Class GenericPermissionsMapper
             Result = Result Or ActiveDirectoryRights.GenericWrite
         End If
 
-        ' Clear any generic flags
-        OriginalRights <<= 8
-        ' Example: &H80000080 has GENERIC_READ; the shifts leave &H80, and ORing GenericRead
+        ' Clear the four generic flags, keeping every other bit such as AccessSystemSecurity
+        ' Example: &H80000080 has GENERIC_READ; clearing leaves &H80, and ORing GenericRead
         ' (&H20094) returns &H20094.
-        OriginalRights >>= 8
+        OriginalRights = OriginalRights And &HFFFFFFF
 
         Return OriginalRights Or Result
     End Function

@@ -1942,7 +1942,7 @@ Public Class PermissionsReporter
                                 CurrentDomainDetails = NativeNetwork.GetDomainControllerFromNetbiosDomainName(PrincipalBasicInfo.Domain, _LdapServer)
 
                                 'Connection method has not been tested yet
-                                CurrentDomainDetails.Flags = DomainContactType.NotTested
+                                If CurrentDomainDetails IsNot Nothing Then CurrentDomainDetails.Flags = DomainContactType.NotTested
 
                                 If Not _DomainDetailsCache.ContainsKey(PrincipalBasicInfo.Domain) Then _DomainDetailsCache.Add(PrincipalBasicInfo.Domain, CurrentDomainDetails)
                             End If
@@ -2301,12 +2301,17 @@ Public Class PermissionsReporter
     End Sub
 
     ''' <summary>
-    ''' Searches every permission condition and its groups for the CheckDirectGroupMembers
-    ''' option.
+    ''' Searches every permission condition, every object condition (an ObjectAcl one holds a
+    ''' permission condition) and their groups for the CheckDirectGroupMembers option.
     ''' </summary>
     Private Function IsGroupMembershipQueryInFilter(ByVal Filter As FilterDefinition) As Boolean
         If Filter IsNot Nothing AndAlso Filter.PermissionConditions IsNot Nothing Then
             For Each FilterCondition As FilterCondition In Filter.PermissionConditions
+                If RecursiveIsFilterOptionInFilter(FilterCondition, FilterCondition.FilterOption.CheckDirectGroupMembers) Then Return True
+            Next
+        End If
+        If Filter IsNot Nothing AndAlso Filter.ObjectConditions IsNot Nothing Then
+            For Each FilterCondition As FilterCondition In Filter.ObjectConditions
                 If RecursiveIsFilterOptionInFilter(FilterCondition, FilterCondition.FilterOption.CheckDirectGroupMembers) Then Return True
             Next
         End If
@@ -2321,6 +2326,11 @@ Public Class PermissionsReporter
     Private Function IsNestedGroupMembershipQueryInFilter(ByVal Filter As FilterDefinition) As Boolean
         If Filter IsNot Nothing AndAlso Filter.PermissionConditions IsNot Nothing Then
             For Each FilterCondition As FilterCondition In Filter.PermissionConditions
+                If RecursiveIsFilterOptionInFilter(FilterCondition, FilterCondition.FilterOption.CheckAllGroupMembers) Then Return True
+            Next
+        End If
+        If Filter IsNot Nothing AndAlso Filter.ObjectConditions IsNot Nothing Then
+            For Each FilterCondition As FilterCondition In Filter.ObjectConditions
                 If RecursiveIsFilterOptionInFilter(FilterCondition, FilterCondition.FilterOption.CheckAllGroupMembers) Then Return True
             Next
         End If
