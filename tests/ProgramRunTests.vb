@@ -51,10 +51,12 @@ Public Class ProgramRunTests
         End Select
     End Sub
 
-    <Fact>
-    Public Sub MailCarriesTheResultsAndTheErrorList()
+    <Theory>
+    <InlineData(True)>
+    <InlineData(False)>
+    Public Sub MailCarriesTheResultsAndTheErrorList(ByVal TempFolderExists As Boolean)
         Dim TempFolder As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
-        Directory.CreateDirectory(TempFolder)
+        If TempFolderExists Then Directory.CreateDirectory(TempFolder)
         Dim Listener As New TcpListener(IPAddress.Loopback, 0)
         Listener.Start()
         Dim Port As Integer = DirectCast(Listener.LocalEndpoint, IPEndPoint).Port
@@ -64,12 +66,19 @@ Public Class ProgramRunTests
                                                                c.ExportToFile = False
                                                                c.SmtpSettings.Port = Port
                                                            End Sub)
-        Assert.Contains("Command line process finished", CommandLineTests.RunProgram("/settings """ & ConfigPath & """", TempFolder))
+        Dim Output As String = CommandLineTests.RunProgram("/settings """ & ConfigPath & """", TempFolder)
+        Assert.Contains("Command line process finished", Output)
         Assert.True(Mail.Wait(30000))
         Listener.Stop()
-        Assert.Contains("AD_Permissions_Reporter_Results.XLSX", Mail.Result)
         Assert.Contains("Errors.csv", Mail.Result)
-        Assert.Empty(Directory.GetFiles(TempFolder))
+        If TempFolderExists Then
+            Assert.Contains("AD_Permissions_Reporter_Results.XLSX", Mail.Result)
+            Assert.Empty(Directory.GetFiles(TempFolder))
+        Else
+            ' A temp export that fails is told, and the mail goes without the results.
+            Assert.Contains("Error exporting results for email: ", Output)
+            Assert.DoesNotContain("AD_Permissions_Reporter_Results", Mail.Result)
+        End If
     End Sub
 
     <Fact>

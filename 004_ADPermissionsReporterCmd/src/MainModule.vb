@@ -103,6 +103,8 @@ Module MainModule
 			' Otherwise we will need to create a temp file to export to
 			Dim reportFilePath As String = String.Empty
 			Dim deleteAfterSending = False
+			' Cleared when the temp export fails: the email then goes with Errors.csv alone.
+			Dim attachResults = True
 
 			' Reuse the saved file when possible. A temp file is made and deleted only when file
 			' export was skipped or failed.
@@ -114,32 +116,37 @@ Module MainModule
 				reportFilePath = _Settings.ExportFilePath
 			Else
 				' Create a temp file to export and send
-				reportFilePath = GetTempFilePath(ResultsExporter.GetFileExtensionFromExportFormat(_Settings.ExportFormat))
-				deleteAfterSending = True
+				Try
+					reportFilePath = GetTempFilePath(ResultsExporter.GetFileExtensionFromExportFormat(_Settings.ExportFormat))
+					deleteAfterSending = True
 
-				If _Settings.ExportFormat = ResultsExporter.ExportFileFormat.Adpr Then
-					reportResults.SaveToFile(reportFilePath)
-				Else
-					Select Case _Settings.ExportFormat
-						Case ResultsExporter.ExportFileFormat.Csv
-							exporter.ExportToCsv(reportFilePath)
-						Case ResultsExporter.ExportFileFormat.Excel
-							exporter.ExportToXlsx(reportFilePath)
-						Case ResultsExporter.ExportFileFormat.Html
-							exporter.ExportToHtmlTable(reportFilePath)
-					End Select
-				End If
+					If _Settings.ExportFormat = ResultsExporter.ExportFileFormat.Adpr Then
+						reportResults.SaveToFile(reportFilePath)
+					Else
+						Select Case _Settings.ExportFormat
+							Case ResultsExporter.ExportFileFormat.Csv
+								exporter.ExportToCsv(reportFilePath)
+							Case ResultsExporter.ExportFileFormat.Excel
+								exporter.ExportToXlsx(reportFilePath)
+							Case ResultsExporter.ExportFileFormat.Html
+								exporter.ExportToHtmlTable(reportFilePath)
+						End Select
+					End If
+				Catch ex As Exception
+					attachResults = False
+					LogMessage("Error exporting results for email: " & ex.Message)
+				End Try
 
 			End If
 
 			' Now we can send the email
-			Using resultsStream As New FileStream(reportFilePath, FileMode.Open, FileAccess.Read)
+			Using resultsStream As FileStream = If(attachResults, New FileStream(reportFilePath, FileMode.Open, FileAccess.Read), Nothing)
 				' The stream is opened read-only; SendEmail rewinds it before attaching.
 				SendEmail("AD Permissions Reporter Results", "Active Directory permissions report attached. " & _ErrorList.Count & " errors/warnings encountered", resultsStream)
 			End Using
 
 			' SendEmail catches its own exceptions, so a failed send still reaches this delete.
-			If deleteAfterSending Then
+			If deleteAfterSending AndAlso File.Exists(reportFilePath) Then
 				File.Delete(reportFilePath)
 			End If
 
