@@ -210,7 +210,7 @@ Public Class EditAdvancedFilterItemDialog
                 EditValueBtn.IsEnabled = True
 
                 'Update the selected operation (if this operator has changed), which will also clear the value
-                If Not (CType(OperatorCombo.SelectedItem, Tuple(Of String, FilterCondition.FilterOperator)).Item2 = _LastSelectedOperator) Then
+                If Not (_LastSelectedOperator.HasValue AndAlso CType(OperatorCombo.SelectedItem, Tuple(Of String, FilterCondition.FilterOperator)).Item2 = _LastSelectedOperator) Then
                     _LastSelectedOperator = CType(OperatorCombo.SelectedItem, Tuple(Of String, FilterCondition.FilterOperator)).Item2
 
                     ValueBox.Clear()

@@ -49,6 +49,11 @@ Public Class EditCmdLineConfigWindow
             Exit Sub
         End If
 
+        If ExportFileChk.IsChecked AndAlso String.IsNullOrWhiteSpace(ExportFilePathBox.Text) Then
+            MessageBox.Show("Please enter the path of the file that results should be exported to", "No Export File Specified", MessageBoxButton.OK, MessageBoxImage.Exclamation)
+            Exit Sub
+        End If
+
         ' Checked here so that building the config can convert the text to an Integer.
         If ChildLevelRadio.IsChecked AndAlso (String.IsNullOrWhiteSpace(MaxChildLimitBox.Text) OrElse Not IsNumeric(MaxChildLimitBox.Text)) Then
             MessageBox.Show("Please specify a valid number of levels to exclude child objects after or select to include/exclude all child objects", "Invalid Child Level Limit Specified", MessageBoxButton.OK, MessageBoxImage.Exclamation)
@@ -84,9 +89,9 @@ Public Class EditCmdLineConfigWindow
                         End If
                     Catch ex As Exception
                         MessageBox.Show("Error loading remembered SMTP settings from registry: " & ex.Message & vbCrLf & "Please specify your settings again in the Edit SMTP Settings window", "Error Loading Settings", MessageBoxButton.OK, MessageBoxImage.Error)
-                        ' By this point SmtpSettings is already assigned, partly filled. On the
-                        ' next OK it is not Nothing, so this reload is skipped and the checks
-                        ' below run against it.
+                        ' The partly filled settings are dropped, so the next OK reloads them
+                        ' rather than saving them half-filled.
+                        CmdFile.SmtpSettings = Nothing
                         Exit Sub
                     End Try
                 End If

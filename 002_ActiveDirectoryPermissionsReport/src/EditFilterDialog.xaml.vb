@@ -92,7 +92,7 @@ Public Class EditFilterDialog
                             End If
                         Next
                     Else
-                        _PermissionConditions.Add(New FilterTreeItem(e.SelectedCondition))
+                        _PermissionConditions.Insert(_PermissionConditions.IndexOf(SelectedItem) + 1, New FilterTreeItem(e.SelectedCondition))
                         FilterTreeItem.UpdateFirstItemAndParents(_PermissionConditions, Nothing)
                     End If
                 Else

@@ -59,7 +59,7 @@ Public Class EditSmtpSettingsDialog
             Return False
         End If
 
-        If String.IsNullOrEmpty(SmtpPortBox.Text) = True OrElse IsNumeric(SmtpPortBox.Text) = False Then
+        If String.IsNullOrEmpty(SmtpPortBox.Text) = True OrElse IsNumeric(SmtpPortBox.Text) = False OrElse CDbl(SmtpPortBox.Text) < 1 OrElse CDbl(SmtpPortBox.Text) > 65535 Then
             MessageBox.Show("Please specify a valid TCP port", "Invalid Port Specified", MessageBoxButton.OK, MessageBoxImage.Exclamation)
             Return False
         End If

@@ -296,6 +296,8 @@ Partial Public Class MainWindow
             column = TableViewColumn.GetPropertyPathFromHeader(column)
             ' Headers that map to no property path cannot be sorted.
             If String.IsNullOrEmpty(column) Then Exit Sub
+            ' A cleared table (no items source) has no view to sort.
+            If TableListView.ItemsSource Is Nothing Then Exit Sub
 
             Dim dir As ListSortDirection
             ' A click on a new column always starts ascending. Repeat clicks on the same column

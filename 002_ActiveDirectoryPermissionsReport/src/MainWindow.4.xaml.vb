@@ -57,8 +57,8 @@ Partial Public Class MainWindow
             'and download location for the latest version
             Dim Mgr As New UpdateManager("AD Permissions Reporter",
                                          My.Application.Info.Version,
-                                         "http://updates.example/AdPermissionsReporter/LatestVersion.xml",
-                                         "http://updates.example/AdPermissionsReporter/ADPermissionsReporter.zip")
+                                         "https://updates.example/AdPermissionsReporter/LatestVersion.xml",
+                                         "https://updates.example/AdPermissionsReporter/ADPermissionsReporter.zip")
 
             If Mgr.IsUpdateAvailable(Not CBool(Silent)) Then
 
@@ -474,6 +474,8 @@ Partial Public Class MainWindow
         StartLoadThread.Name = "LOAD_TABLE_THREAD"
 
         _LoadTableViewInProgress = True
+        ' Reset here, not on the worker, so a Cancel made before the worker starts still counts
+        _LoadTableViewCancelled = False
 
         StartLoadThread.Start()
 
@@ -485,8 +487,6 @@ Partial Public Class MainWindow
         Dim ResultsList As New ObservableCollection(Of ResultsTreeItem)
 
         Try
-
-            _LoadTableViewCancelled = False
 
             If Not _TreeResults Is Nothing Then
 
