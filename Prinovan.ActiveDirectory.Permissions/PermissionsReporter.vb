@@ -223,7 +223,7 @@ Public Class PermissionsReporter
                     End If
                     ExtRightsRoot.AuthenticationType = AuthenticationTypes.Secure
 
-                    Dim ProcessOnly As Boolean = False
+                    Dim IpcCredentialsSet As Boolean = False
 
                     Try
                         Try
@@ -236,7 +236,7 @@ Public Class PermissionsReporter
 
                                 NativeFileSystem.SetCredentialsForUncPath("\\" & _LdapServer & "\IPC$", _CurrentSettings.Username, _CurrentSettings.Password)
 
-                                ProcessOnly = True
+                                IpcCredentialsSet = True
                             End If
                         Catch ex As Exception
                             Log.WriteDebugEntry("Error setting credentials for \\" & _LdapServer & "\IPC$ : " & ex.Message)
@@ -263,9 +263,9 @@ Public Class PermissionsReporter
                             End If
                         End Using
                     Finally
-                        ' ProcessOnly is set only once registration succeeded, so this never
+                        ' IpcCredentialsSet is set only once registration succeeded, so this never
                         ' removes a connection that this method did not create.
-                        If ProcessOnly Then
+                        If IpcCredentialsSet Then
                             NativeFileSystem.ForgetCredentialsForUncPath("\\" & _LdapServer & "\IPC$")
                         End If
                     End Try
