@@ -509,11 +509,11 @@ Public Class PermissionsReporter
             'Process child objects unless only the direct object is wanted
             If Not _CurrentSettings.DoNotIncludeChildObjects Then
                 'Get child objects
-                For Each DirectorEntry As DirectoryEntry In CurrentDE.Children
+                For Each ChildDE As DirectoryEntry In CurrentDE.Children
                     'Recurse through children
-                    Using DirectorEntry
+                    Using ChildDE
                         'IgnoreCurrent is always False for child objects, only the top level object can be ignored
-                        RecursiveGetADObjects(DirectorEntry, CurrentLevel + 1, False, ADObject, SchemaRoot, ExtRightsRoot, False)
+                        RecursiveGetADObjects(ChildDE, CurrentLevel + 1, False, ADObject, SchemaRoot, ExtRightsRoot, False)
                     End Using
 
                     'Throttle the CPU if appropriate
