@@ -531,14 +531,14 @@ Public Class PermissionsReporter
                 Try
                     If ADObject.FilterState = FilterDefinition.FilterStatus.MatchesFilter Then
                         'Make sure at least one matching permission entry is present
-                        Dim ParentPermissionEntryExists As Boolean = False
+                        Dim MatchingPermissionEntryExists As Boolean = False
 
                         ' An object that matched but ends with no matching entries is demoted
                         ' here, including one with an empty ACL. A match therefore always
                         ' comes with at least one entry to show.
                         For I As Integer = ADObject.ACL.Count - 1 To 0 Step -1
                             If ADObject.ACL(I).FilterState = FilterDefinition.FilterStatus.MatchesFilter Then
-                                ParentPermissionEntryExists = True
+                                MatchingPermissionEntryExists = True
                             Else
                                 'Notify that the permission entry is being removed
                                 ADObject.RaisePermissionRemovedEvent(ADObject.ACL.Item(I))
@@ -548,7 +548,7 @@ Public Class PermissionsReporter
                         Next
 
                         'If current object has no matching permission entries then it does not match the filter
-                        If Not ParentPermissionEntryExists Then
+                        If Not MatchingPermissionEntryExists Then
                             ADObject.FilterState = FilterDefinition.FilterStatus.DoesNotMatchFilter
                         End If
                     End If
