@@ -2134,7 +2134,7 @@ Public Class PermissionsReporter
                                             'Record the group as processed so nested membership loops are avoided
                                             NestedGroupSids.Add(ReturnPrincipal.SidString)
 
-                                            Dim GroupsThemselvesAreMembersOf As New List(Of String)
+                                            Dim AlreadyCollectedSids As New List(Of String)
                                             Try
                                                 Using GroupDE As DirectoryEntry = SearchResult.GetDirectoryEntry
                                                     'Get the SIDs of the direct members of the group
@@ -2160,7 +2160,7 @@ Public Class PermissionsReporter
                                                         ReturnPrincipal.GroupMembers.Add(CurrentGroupMember)
 
                                                         'Mark this group as already collected so it is not added as its own nested member
-                                                        GroupsThemselvesAreMembersOf.Add(ReturnPrincipal.SidString)
+                                                        AlreadyCollectedSids.Add(ReturnPrincipal.SidString)
                                                     Next
 
                                                     'Do primary group member search if specified or if filter contains a group membership query
@@ -2184,7 +2184,7 @@ Public Class PermissionsReporter
 
                                                             ReturnPrincipal.GroupMembers.Add(CurrentGroupMember)
 
-                                                            GroupsThemselvesAreMembersOf.Add(ReturnPrincipal.SidString)
+                                                            AlreadyCollectedSids.Add(ReturnPrincipal.SidString)
                                                         Next
                                                     End If
                                                 End Using
@@ -2202,7 +2202,7 @@ Public Class PermissionsReporter
                                                         ' Direct members also appear again as Nested during
                                                         ' the walk, which the duplicate removal below
                                                         ' resolves.
-                                                        FlattenGroupMembers(ReturnPrincipal, ReturnPrincipal.DomainAndUsername, True, FlattenedList, GroupsThemselvesAreMembersOf)
+                                                        FlattenGroupMembers(ReturnPrincipal, ReturnPrincipal.DomainAndUsername, True, FlattenedList, AlreadyCollectedSids)
 
                                                         'Remove duplicate entries with the same SID, keeping the first one found
                                                         Try
