@@ -1768,11 +1768,11 @@ Public Class PermissionsReporter
         Try
             SidDetails = NativeSecurity.TranslateSidToPrincipal(New SecurityIdentifier(CurrentPermissionEntry.Principal.SidString), _LdapServer)
             CurrentPermissionEntry.Principal.NameCannotBeResolved = False
-        Catch com As ComponentModel.Win32Exception
-            ReturnCode = com.NativeErrorCode
-            Log.WriteDebugEntry("Error encountered whilst translating SID on LDAP server " & _LdapServer & " : " & com.Message & " (error code " & CStr(com.NativeErrorCode) & "). SID being translated: " & CurrentPermissionEntry.Principal.SidString & " . Encountered in ACL for object: " & LdapPath & " - this error will not be shown again for this SID")
+        Catch ex As ComponentModel.Win32Exception
+            ReturnCode = ex.NativeErrorCode
+            Log.WriteDebugEntry("Error encountered whilst translating SID on LDAP server " & _LdapServer & " : " & ex.Message & " (error code " & CStr(ex.NativeErrorCode) & "). SID being translated: " & CurrentPermissionEntry.Principal.SidString & " . Encountered in ACL for object: " & LdapPath & " - this error will not be shown again for this SID")
 
-            OnErrorEncountered("Failed to translate SID " & CurrentPermissionEntry.Principal.SidString & " to NT account name (via " & _LdapServer & ") : " & com.Message.Trim & " - Will attempt SID lookup on local computer", ErrorDetails.ErrorType.Warning, LdapPath)
+            OnErrorEncountered("Failed to translate SID " & CurrentPermissionEntry.Principal.SidString & " to NT account name (via " & _LdapServer & ") : " & ex.Message.Trim & " - Will attempt SID lookup on local computer", ErrorDetails.ErrorType.Warning, LdapPath)
         Catch ex As Exception
             Log.WriteDebugEntry("Failed to translate " & CurrentPermissionEntry.Principal.SidString & " to principal name: " & ex.Message.Trim & " - Encountered in ACL for object: " & LdapPath & " - this error will not be shown again for this SID")
 
