@@ -640,7 +640,6 @@ Public Class PermissionsReporter
     Public Function MatchFilter(ByVal IsObjectFilter As Boolean, ByVal FilterItems As List(Of FilterCondition), ByVal ADObject As ADObjectResult, ByVal PermissionResult As PermissionEntry, ByVal CurrentADObjectSecurityInfo As ActiveDirectorySecurity, ByVal SchemaRoot As DirectoryEntry, ByVal ExtRightsRoot As DirectoryEntry) As Boolean
         If FilterItems Is Nothing Then Return True
 
-        Dim PreviousMatchState As Boolean = True
         'Keeps track of match status for previous filter item
         Dim Match As Boolean = True
 
