@@ -1,4 +1,3 @@
-Imports Prinovan.Windows.ActiveDirectory.Permissions
 Imports System.Xml.Serialization
 
 ''' <summary>
