@@ -220,7 +220,7 @@ Public Class ResultsExporter
                         Exit Sub
                     End If
 
-                    WriteHtmlRecurisve(ResultsData.Results(i), sw, String.Empty)
+                    WriteHtmlRecursive(ResultsData.Results(i), sw, String.Empty)
 
                 Next
 
@@ -788,12 +788,12 @@ Public Class ResultsExporter
         Return String.Empty
     End Function
 
-#Region "WriteHtmlRecurisve"
+#Region "WriteHtmlRecursive"
     ''' <summary>
     ''' Depth first: an object's own rows come before its children. Children are sorted in place
     ''' before they are visited.
     ''' </summary>
-    Private Sub WriteHtmlRecurisve(ByVal Root As ADObjectResult, _
+    Private Sub WriteHtmlRecursive(ByVal Root As ADObjectResult, _
                                       ByVal Writer As StreamWriter, _
                                       ByRef Colour As String)
         Dim SimilarPermissions As List(Of Tuple(Of PermissionEntry, List(Of PermissionEntry)))
@@ -859,7 +859,7 @@ Public Class ResultsExporter
 
                 End If
 
-                WriteHtmlRecurisve(Root.Children(i), Writer, Colour)
+                WriteHtmlRecursive(Root.Children(i), Writer, Colour)
 
                 If Me.Cancelled Then
                     Exit Sub
