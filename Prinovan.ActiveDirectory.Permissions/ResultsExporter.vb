@@ -165,7 +165,7 @@ Public Class ResultsExporter
                         Exit Sub
                     End If
 
-                    WriteCsvRecurisve(ResultsData.Results(i), sw)
+                    WriteCsvRecursive(ResultsData.Results(i), sw)
                 Next
             End Using
         End Using
@@ -975,12 +975,12 @@ Public Class ResultsExporter
     End Function
 #End Region
 
-#Region "WriteCsvRecurisve"
+#Region "WriteCsvRecursive"
 
     ''' <summary>
     ''' Same visit order as the HTML export, without shading.
     ''' </summary>
-    Private Sub WriteCsvRecurisve(ByVal Root As ADObjectResult, _
+    Private Sub WriteCsvRecursive(ByVal Root As ADObjectResult, _
                                       ByVal Writer As StreamWriter)
         Dim SimilarPermissions As List(Of Tuple(Of PermissionEntry, List(Of PermissionEntry)))
 
@@ -1013,7 +1013,7 @@ Public Class ResultsExporter
 
             For i = 0 To Root.Children.Count - 1
 
-                WriteCsvRecurisve(Root.Children(i), Writer)
+                WriteCsvRecursive(Root.Children(i), Writer)
 
                 If Me.Cancelled Then
                     Exit Sub
