@@ -19,9 +19,6 @@ Public Class PermissionStringComparer
         ' first.
         If Source = Other Then Return 0
 
-        Dim l As New List(Of String)
-        l.Sort(New PermissionStringComparer)
-
         ' Matches are exact and case-sensitive, so "full control" gets no rank and is sorted
         ' alphabetically.
         If Source = "Full control" Then Return -1
