@@ -131,7 +131,6 @@ Public Class ADSchemaEntry
     ''' </summary>
     Public Shared Function GetAllClasses(ByVal Domain As String, ByVal Username As String, ByVal Password As String) As List(Of ADSchemaEntry)
         Log.WriteDebugEntry("Getting all classes from schema")
-        Dim LdapPath As String = String.Empty
         Dim AllClasses As New List(Of ADSchemaEntry)
         Dim SchemaNC As String = String.Empty
 
@@ -426,8 +425,7 @@ Public Class ADSchemaEntry
     ''' on the copy therefore leaves the original unchanged.
     ''' </summary>
     Public Function Copy() As ADSchemaEntry
-        Dim obj As ADSchemaEntry = DirectCast(MemberwiseClone, ADSchemaEntry)
-        Return obj
+        Return DirectCast(MemberwiseClone, ADSchemaEntry)
     End Function
 
 #End Region
