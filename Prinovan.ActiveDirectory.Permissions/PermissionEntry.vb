@@ -349,7 +349,6 @@ Public Class PermissionEntry
         If Target IsNot Nothing Then
             Result.Target = Target.Copy
         End If
-        Result.UniqueID = Result.UniqueID
         Return Result
     End Function
 
