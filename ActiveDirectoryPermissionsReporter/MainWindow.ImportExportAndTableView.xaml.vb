@@ -49,8 +49,6 @@ Partial Public Class MainWindow
 
         Log.WriteDebugEntry("Checking for available updates...")
 
-        Dim ErrorMessage As String = String.Empty
-
         Try
 
             'specify the URL that describes the latest available version
