@@ -47,7 +47,7 @@ Public Class EditAdvancedFilterItemDialog
         End If
 
         If IsObjectFilter Then
-            PromptLlb.Text = "Only find AD objects where: "
+            PromptLbl.Text = "Only find AD objects where: "
         End If
 
         'Load the list of available filter types and add them to the list of filter properties

@@ -361,7 +361,7 @@ Partial Public Class EnterPermissionDialog
             'Classes
             Case PermissionEntry.PermissionType.CreateSpecificChildObject, PermissionEntry.PermissionType.DeleteSpecificChildObjects
                 Me.SchemaPanel.Visibility = Windows.Visibility.Visible
-                Me.SchemaPrompLbl.Text = "Object class: "
+                Me.SchemaPromptLbl.Text = "Object class: "
 
                 ' Classes are fetched once per dialog instance; later picks of either child-type
                 ' permission reuse this list.
@@ -375,20 +375,20 @@ Partial Public Class EnterPermissionDialog
             'Properties
             Case PermissionEntry.PermissionType.ReadSpecificProperty, PermissionEntry.PermissionType.WriteSpecificProperty
                 Me.SchemaPanel.Visibility = Windows.Visibility.Visible
-                Me.SchemaPrompLbl.Text = "Property: "
+                Me.SchemaPromptLbl.Text = "Property: "
                 ' Unlike classes, the list is queried each time this type is picked.
                 StartLoad(LoadType.Properties)
 
             'Validated writes
             Case PermissionEntry.PermissionType.SpecificValidatedWrite
                 Me.SchemaPanel.Visibility = Windows.Visibility.Visible
-                Me.SchemaPrompLbl.Text = "Validated write: "
+                Me.SchemaPromptLbl.Text = "Validated write: "
                 StartLoad(LoadType.ValidatedRights)
 
             'Extended rights
             Case PermissionEntry.PermissionType.SpecificExtendedRights
                 Me.SchemaPanel.Visibility = Windows.Visibility.Visible
-                Me.SchemaPrompLbl.Text = "Extended right: "
+                Me.SchemaPromptLbl.Text = "Extended right: "
                 StartLoad(LoadType.ExtendedRight)
 
             Case Else
