@@ -314,45 +314,45 @@ Public Class EditAdvancedFilterItemDialog
                     Exit Sub
 
                 Case FilterCondition.FilterTargetType.PermissionPrincipalSid
-                    Dim AceCreatedDialog As New EnterStringDialog
+                    Dim PrincipalSidDialog As New EnterStringDialog
 
-                    AceCreatedDialog.SelectedString = _CurrentValue
-                    AceCreatedDialog.Prompt = PromptString
-                    AceCreatedDialog.IsPrincipalType = True
-                    AceCreatedDialog.IsSid = True
+                    PrincipalSidDialog.SelectedString = _CurrentValue
+                    PrincipalSidDialog.Prompt = PromptString
+                    PrincipalSidDialog.IsPrincipalType = True
+                    PrincipalSidDialog.IsSid = True
                     ' This dialog also receives the operator and the current options. Options are
                     ' read back on OK because this property's value comes with them.
-                    AceCreatedDialog.SelectedOperator = CType(OperatorCombo.SelectedItem, Tuple(Of String, FilterCondition.FilterOperator)).Item2
-                    AceCreatedDialog.Domain = Me.Domain
-                    AceCreatedDialog.Username = Me.Username
-                    AceCreatedDialog.Password = Me.Password
-                    AceCreatedDialog.Options = _CurrentOptions
+                    PrincipalSidDialog.SelectedOperator = CType(OperatorCombo.SelectedItem, Tuple(Of String, FilterCondition.FilterOperator)).Item2
+                    PrincipalSidDialog.Domain = Me.Domain
+                    PrincipalSidDialog.Username = Me.Username
+                    PrincipalSidDialog.Password = Me.Password
+                    PrincipalSidDialog.Options = _CurrentOptions
 
-                    If AceCreatedDialog.ShowDialog Then
-                        _CurrentValue = AceCreatedDialog.SelectedString
-                        _CurrentOptions = AceCreatedDialog.Options
+                    If PrincipalSidDialog.ShowDialog Then
+                        _CurrentValue = PrincipalSidDialog.SelectedString
+                        _CurrentOptions = PrincipalSidDialog.Options
                         ValueBox.Text = FilterCondition.GetValueDisplayText(FilterCondition.FilterTargetType.PermissionPrincipalSid,
                                                                             _CurrentValue)
                     End If
                     Exit Sub
 
                 Case FilterCondition.FilterTargetType.PermissionPrincipalUsername
-                    Dim GrantedToSidDialog As New EnterStringDialog
+                    Dim PrincipalNameDialog As New EnterStringDialog
 
-                    GrantedToSidDialog.SelectedString = _CurrentValue
-                    GrantedToSidDialog.Prompt = PromptString
-                    GrantedToSidDialog.IsPrincipalType = True
-                    GrantedToSidDialog.SelectedOperator = CType(OperatorCombo.SelectedItem, Tuple(Of String, FilterCondition.FilterOperator)).Item2
+                    PrincipalNameDialog.SelectedString = _CurrentValue
+                    PrincipalNameDialog.Prompt = PromptString
+                    PrincipalNameDialog.IsPrincipalType = True
+                    PrincipalNameDialog.SelectedOperator = CType(OperatorCombo.SelectedItem, Tuple(Of String, FilterCondition.FilterOperator)).Item2
                     ' Same as above: the options are passed in and read back so they stay paired
                     ' with the selected value.
-                    GrantedToSidDialog.Options = _CurrentOptions
-                    GrantedToSidDialog.Domain = Me.Domain
-                    GrantedToSidDialog.Username = Me.Username
-                    GrantedToSidDialog.Password = Me.Password
+                    PrincipalNameDialog.Options = _CurrentOptions
+                    PrincipalNameDialog.Domain = Me.Domain
+                    PrincipalNameDialog.Username = Me.Username
+                    PrincipalNameDialog.Password = Me.Password
 
-                    If GrantedToSidDialog.ShowDialog Then
-                        _CurrentValue = GrantedToSidDialog.SelectedString
-                        _CurrentOptions = GrantedToSidDialog.Options
+                    If PrincipalNameDialog.ShowDialog Then
+                        _CurrentValue = PrincipalNameDialog.SelectedString
+                        _CurrentOptions = PrincipalNameDialog.Options
                         ValueBox.Text = FilterCondition.GetValueDisplayText(FilterCondition.FilterTargetType.PermissionPrincipalUsername,
                                                                             _CurrentValue)
                     End If
