@@ -391,12 +391,12 @@ Public Class EditFilterSimpleDialog
                     ' children inside a group and a top-level ObjectClass condition. Only
                     ' ObjectClass children of a group are looked at.
                     If objFilter.IsGroup Then
-                        For Each objFilterCHild As FilterCondition In objFilter.Children
-                            If objFilterCHild.Type = FilterCondition.FilterTargetType.ObjectClass Then
+                        For Each objFilterChild As FilterCondition In objFilter.Children
+                            If objFilterChild.Type = FilterCondition.FilterTargetType.ObjectClass Then
                                 blnObjClass = True
                                 ' Class names are compared in lower case, so stored values
                                 ' that differ only in case still tick the right box.
-                                Select Case CStr(objFilterCHild.Value).ToLower
+                                Select Case CStr(objFilterChild.Value).ToLower
                                     Case "organizationalunit"
                                         OrgChk.IsChecked = True
                                     Case "container"
