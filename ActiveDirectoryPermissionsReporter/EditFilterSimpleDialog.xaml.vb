@@ -601,12 +601,10 @@ Public Class EditFilterSimpleDialog
             'Make our self invisible (parent needs to be visible to make a child invisible)
             Me.Opacity = 0
 
-            Dim blnResults As Boolean? = EditDialog.ShowDialog
-
             ' A Nothing or False result from the advanced editor closes this dialog with
             ' False. Either way this dialog closes, and on this path it never writes the
             ' filter file itself.
-            If blnResults Then
+            If EditDialog.ShowDialog Then
                 Me.SelectedFilter = EditDialog.SelectedFilter
                 Me.DialogResult = True
             Else
@@ -625,9 +623,7 @@ Public Class EditFilterSimpleDialog
         dialog.Username = Username
         dialog.Password = Password
 
-        Dim blnResult As Boolean? = dialog.ShowDialog
-
-        If blnResult Then
+        If dialog.ShowDialog Then
             _SelectedPermission = dialog.SelectedPermission
             _SelectedPermissionOptions = dialog.Options
             ' The label shows the permission value only. The options are kept in
