@@ -62,7 +62,7 @@ Partial Public Class EnterPermissionDialog
     ''' <summary>
     ''' Reverses the mapping in OKBtn_Click. A missing target gives the "all" or untyped variant,
     ''' and a present target gives the specific one. For example, ReadProperty with Nothing maps to
-    ''' ReadAllProperties, and with an entry maps to ReadProperty.
+    ''' ReadAllProperties, and with an entry maps to ReadSpecificProperty.
     ''' </summary>
     Private Function GetPermissionTypeFromAdRights(ByVal Permission As System.DirectoryServices.ActiveDirectoryRights, ByVal Target As ADSchemaEntry) As PermissionEntry.PermissionType
         Select Case Permission
@@ -83,7 +83,7 @@ Partial Public Class EnterPermissionDialog
             Case Else : MessageBox.Show("Unrecognised permission type " & Permission.ToString(), "Invalid Permission", MessageBoxButton.OK, MessageBoxImage.Exclamation)
         End Select
 
-        ' Unknown is not in the combo list, so when preselecting, no entry matches and nothing is
+        ' None is not in the combo list, so when preselecting, no entry matches and nothing is
         ' selected.
         Return PermissionEntry.PermissionType.None
     End Function
@@ -164,7 +164,7 @@ Partial Public Class EnterPermissionDialog
             Case Else : MessageBox.Show("Invalid permission selected", "Invalid Permission", MessageBoxButton.OK, MessageBoxImage.Exclamation) : Return
         End Select
 
-        ' IsChecked is a nullable Boolean; anything other than True gives Normal.
+        ' IsChecked is a nullable Boolean; anything other than True gives None.
         If ExplicitChk.IsChecked Then
             Me.Options = FilterCondition.FilterOption.ExplicitOnly
         Else
