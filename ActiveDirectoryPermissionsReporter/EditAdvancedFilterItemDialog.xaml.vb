@@ -471,33 +471,33 @@ Public Class EditAdvancedFilterItemDialog
 
                 Case FilterCondition.FilterExpectedValueType.IndividualPermissionType
 
-                    Dim PermValue As New EnterPermissionDialog
-                    PermValue.Domain = Me.Domain
-                    PermValue.Username = Me.Username
-                    PermValue.Password = Me.Password
+                    Dim PermissionDlg As New EnterPermissionDialog
+                    PermissionDlg.Domain = Me.Domain
+                    PermissionDlg.Username = Me.Username
+                    PermissionDlg.Password = Me.Password
 
-                    PermValue.Prompt = PromptString
+                    PermissionDlg.Prompt = PromptString
                     ' Options go in and come back out with the permission, like the principal
                     ' cases above.
-                    PermValue.Options = _CurrentOptions
-                    PermValue.SelectedPermission = _CurrentValue
-                    If PermValue.ShowDialog Then
-                        _CurrentValue = PermValue.SelectedPermission
-                        _CurrentOptions = PermValue.Options
+                    PermissionDlg.Options = _CurrentOptions
+                    PermissionDlg.SelectedPermission = _CurrentValue
+                    If PermissionDlg.ShowDialog Then
+                        _CurrentValue = PermissionDlg.SelectedPermission
+                        _CurrentOptions = PermissionDlg.Options
                         ValueBox.Text = FilterCondition.GetValueDisplayText(FilterCondition.FilterTargetType.PermissionIndividualPermissionItem,
                                                                             _CurrentValue)
                     End If
 
                 Case FilterCondition.FilterExpectedValueType.DaysType
-                    Dim NumberOfDays As New EnterDaysDialog
+                    Dim DaysDlg As New EnterDaysDialog
                     ' The stored value is handed to the dialog unchanged, or Nothing for a new
                     ' condition.
-                    NumberOfDays.SelectedDays = _CurrentValue
+                    DaysDlg.SelectedDays = _CurrentValue
 
-                    NumberOfDays.Prompt = PromptString
+                    DaysDlg.Prompt = PromptString
 
-                    If NumberOfDays.ShowDialog Then
-                        _CurrentValue = NumberOfDays.SelectedDays
+                    If DaysDlg.ShowDialog Then
+                        _CurrentValue = DaysDlg.SelectedDays
                         _CurrentOptions = Nothing
                         ValueBox.Text = FilterCondition.GetValueDisplayText(FilterCondition.FilterExpectedValueType.DaysType,
                                                                             _CurrentValue)
