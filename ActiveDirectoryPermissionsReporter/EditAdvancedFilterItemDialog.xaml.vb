@@ -47,7 +47,7 @@ Public Class EditAdvancedFilterItemDialog
         End If
 
         If IsObjectFilter Then
-            PromptLlb.Text = "Only find AD objects where: "
+            PromptLbl.Text = "Only find AD objects where: "
         End If
 
         'Load the list of available filter types and add them to the list of filter properties
@@ -314,45 +314,45 @@ Public Class EditAdvancedFilterItemDialog
                     Exit Sub
 
                 Case FilterCondition.FilterTargetType.PermissionPrincipalSid
-                    Dim AceCreatedDialog As New EnterStringDialog
+                    Dim PrincipalSidDialog As New EnterStringDialog
 
-                    AceCreatedDialog.SelectedString = _CurrentValue
-                    AceCreatedDialog.Prompt = PromptString
-                    AceCreatedDialog.IsPrincipalType = True
-                    AceCreatedDialog.IsSid = True
+                    PrincipalSidDialog.SelectedString = _CurrentValue
+                    PrincipalSidDialog.Prompt = PromptString
+                    PrincipalSidDialog.IsPrincipalType = True
+                    PrincipalSidDialog.IsSid = True
                     ' This dialog also receives the operator and the current options. Options are
                     ' read back on OK because this property's value comes with them.
-                    AceCreatedDialog.SelectedOperator = CType(OperatorCombo.SelectedItem, Tuple(Of String, FilterCondition.FilterOperator)).Item2
-                    AceCreatedDialog.Domain = Me.Domain
-                    AceCreatedDialog.Username = Me.Username
-                    AceCreatedDialog.Password = Me.Password
-                    AceCreatedDialog.Options = _CurrentOptions
+                    PrincipalSidDialog.SelectedOperator = CType(OperatorCombo.SelectedItem, Tuple(Of String, FilterCondition.FilterOperator)).Item2
+                    PrincipalSidDialog.Domain = Me.Domain
+                    PrincipalSidDialog.Username = Me.Username
+                    PrincipalSidDialog.Password = Me.Password
+                    PrincipalSidDialog.Options = _CurrentOptions
 
-                    If AceCreatedDialog.ShowDialog Then
-                        _CurrentValue = AceCreatedDialog.SelectedString
-                        _CurrentOptions = AceCreatedDialog.Options
+                    If PrincipalSidDialog.ShowDialog Then
+                        _CurrentValue = PrincipalSidDialog.SelectedString
+                        _CurrentOptions = PrincipalSidDialog.Options
                         ValueBox.Text = FilterCondition.GetValueDisplayText(FilterCondition.FilterTargetType.PermissionPrincipalSid,
                                                                             _CurrentValue)
                     End If
                     Exit Sub
 
                 Case FilterCondition.FilterTargetType.PermissionPrincipalUsername
-                    Dim GrantedToSidDialog As New EnterStringDialog
+                    Dim PrincipalNameDialog As New EnterStringDialog
 
-                    GrantedToSidDialog.SelectedString = _CurrentValue
-                    GrantedToSidDialog.Prompt = PromptString
-                    GrantedToSidDialog.IsPrincipalType = True
-                    GrantedToSidDialog.SelectedOperator = CType(OperatorCombo.SelectedItem, Tuple(Of String, FilterCondition.FilterOperator)).Item2
+                    PrincipalNameDialog.SelectedString = _CurrentValue
+                    PrincipalNameDialog.Prompt = PromptString
+                    PrincipalNameDialog.IsPrincipalType = True
+                    PrincipalNameDialog.SelectedOperator = CType(OperatorCombo.SelectedItem, Tuple(Of String, FilterCondition.FilterOperator)).Item2
                     ' Same as above: the options are passed in and read back so they stay paired
                     ' with the selected value.
-                    GrantedToSidDialog.Options = _CurrentOptions
-                    GrantedToSidDialog.Domain = Me.Domain
-                    GrantedToSidDialog.Username = Me.Username
-                    GrantedToSidDialog.Password = Me.Password
+                    PrincipalNameDialog.Options = _CurrentOptions
+                    PrincipalNameDialog.Domain = Me.Domain
+                    PrincipalNameDialog.Username = Me.Username
+                    PrincipalNameDialog.Password = Me.Password
 
-                    If GrantedToSidDialog.ShowDialog Then
-                        _CurrentValue = GrantedToSidDialog.SelectedString
-                        _CurrentOptions = GrantedToSidDialog.Options
+                    If PrincipalNameDialog.ShowDialog Then
+                        _CurrentValue = PrincipalNameDialog.SelectedString
+                        _CurrentOptions = PrincipalNameDialog.Options
                         ValueBox.Text = FilterCondition.GetValueDisplayText(FilterCondition.FilterTargetType.PermissionPrincipalUsername,
                                                                             _CurrentValue)
                     End If
@@ -471,33 +471,33 @@ Public Class EditAdvancedFilterItemDialog
 
                 Case FilterCondition.FilterExpectedValueType.IndividualPermissionType
 
-                    Dim PermValue As New EnterPermissionDialog
-                    PermValue.Domain = Me.Domain
-                    PermValue.Username = Me.Username
-                    PermValue.Password = Me.Password
+                    Dim PermissionDlg As New EnterPermissionDialog
+                    PermissionDlg.Domain = Me.Domain
+                    PermissionDlg.Username = Me.Username
+                    PermissionDlg.Password = Me.Password
 
-                    PermValue.Prompt = PromptString
+                    PermissionDlg.Prompt = PromptString
                     ' Options go in and come back out with the permission, like the principal
                     ' cases above.
-                    PermValue.Options = _CurrentOptions
-                    PermValue.SelectedPermission = _CurrentValue
-                    If PermValue.ShowDialog Then
-                        _CurrentValue = PermValue.SelectedPermission
-                        _CurrentOptions = PermValue.Options
+                    PermissionDlg.Options = _CurrentOptions
+                    PermissionDlg.SelectedPermission = _CurrentValue
+                    If PermissionDlg.ShowDialog Then
+                        _CurrentValue = PermissionDlg.SelectedPermission
+                        _CurrentOptions = PermissionDlg.Options
                         ValueBox.Text = FilterCondition.GetValueDisplayText(FilterCondition.FilterTargetType.PermissionIndividualPermissionItem,
                                                                             _CurrentValue)
                     End If
 
                 Case FilterCondition.FilterExpectedValueType.DaysType
-                    Dim NumberOfDays As New EnterDaysDialog
+                    Dim DaysDlg As New EnterDaysDialog
                     ' The stored value is handed to the dialog unchanged, or Nothing for a new
                     ' condition.
-                    NumberOfDays.SelectedDays = _CurrentValue
+                    DaysDlg.SelectedDays = _CurrentValue
 
-                    NumberOfDays.Prompt = PromptString
+                    DaysDlg.Prompt = PromptString
 
-                    If NumberOfDays.ShowDialog Then
-                        _CurrentValue = NumberOfDays.SelectedDays
+                    If DaysDlg.ShowDialog Then
+                        _CurrentValue = DaysDlg.SelectedDays
                         _CurrentOptions = Nothing
                         ValueBox.Text = FilterCondition.GetValueDisplayText(FilterCondition.FilterExpectedValueType.DaysType,
                                                                             _CurrentValue)

@@ -391,12 +391,12 @@ Public Class EditFilterSimpleDialog
                     ' children inside a group and a top-level ObjectClass condition. Only
                     ' ObjectClass children of a group are looked at.
                     If objFilter.IsGroup Then
-                        For Each objFilterCHild As FilterCondition In objFilter.Children
-                            If objFilterCHild.Type = FilterCondition.FilterTargetType.ObjectClass Then
+                        For Each objFilterChild As FilterCondition In objFilter.Children
+                            If objFilterChild.Type = FilterCondition.FilterTargetType.ObjectClass Then
                                 blnObjClass = True
                                 ' Class names are compared in lower case, so stored values
                                 ' that differ only in case still tick the right box.
-                                Select Case CStr(objFilterCHild.Value).ToLower
+                                Select Case CStr(objFilterChild.Value).ToLower
                                     Case "organizationalunit"
                                         OrgChk.IsChecked = True
                                     Case "container"
@@ -601,12 +601,10 @@ Public Class EditFilterSimpleDialog
             'Make our self invisible (parent needs to be visible to make a child invisible)
             Me.Opacity = 0
 
-            Dim blnResults As Boolean? = EditDialog.ShowDialog
-
             ' A Nothing or False result from the advanced editor closes this dialog with
             ' False. Either way this dialog closes, and on this path it never writes the
             ' filter file itself.
-            If blnResults Then
+            If EditDialog.ShowDialog Then
                 Me.SelectedFilter = EditDialog.SelectedFilter
                 Me.DialogResult = True
             Else
@@ -625,9 +623,7 @@ Public Class EditFilterSimpleDialog
         dialog.Username = Username
         dialog.Password = Password
 
-        Dim blnResult As Boolean? = dialog.ShowDialog
-
-        If blnResult Then
+        If dialog.ShowDialog Then
             _SelectedPermission = dialog.SelectedPermission
             _SelectedPermissionOptions = dialog.Options
             ' The label shows the permission value only. The options are kept in

@@ -62,7 +62,7 @@ Partial Public Class EnterPermissionDialog
     ''' <summary>
     ''' Reverses the mapping in OKBtn_Click. A missing target gives the "all" or untyped variant,
     ''' and a present target gives the specific one. For example, ReadProperty with Nothing maps to
-    ''' ReadAllProperties, and with an entry maps to ReadProperty.
+    ''' ReadAllProperties, and with an entry maps to ReadSpecificProperty.
     ''' </summary>
     Private Function GetPermissionTypeFromAdRights(ByVal Permission As System.DirectoryServices.ActiveDirectoryRights, ByVal Target As ADSchemaEntry) As PermissionEntry.PermissionType
         Select Case Permission
@@ -83,7 +83,7 @@ Partial Public Class EnterPermissionDialog
             Case Else : MessageBox.Show("Unrecognised permission type " & Permission.ToString(), "Invalid Permission", MessageBoxButton.OK, MessageBoxImage.Exclamation)
         End Select
 
-        ' Unknown is not in the combo list, so when preselecting, no entry matches and nothing is
+        ' None is not in the combo list, so when preselecting, no entry matches and nothing is
         ' selected.
         Return PermissionEntry.PermissionType.None
     End Function
@@ -164,7 +164,7 @@ Partial Public Class EnterPermissionDialog
             Case Else : MessageBox.Show("Invalid permission selected", "Invalid Permission", MessageBoxButton.OK, MessageBoxImage.Exclamation) : Return
         End Select
 
-        ' IsChecked is a nullable Boolean; anything other than True gives Normal.
+        ' IsChecked is a nullable Boolean; anything other than True gives None.
         If ExplicitChk.IsChecked Then
             Me.Options = FilterCondition.FilterOption.ExplicitOnly
         Else
@@ -361,7 +361,7 @@ Partial Public Class EnterPermissionDialog
             'Classes
             Case PermissionEntry.PermissionType.CreateSpecificChildObject, PermissionEntry.PermissionType.DeleteSpecificChildObjects
                 Me.SchemaPanel.Visibility = Windows.Visibility.Visible
-                Me.SchemaPrompLbl.Text = "Object class: "
+                Me.SchemaPromptLbl.Text = "Object class: "
 
                 ' Classes are fetched once per dialog instance; later picks of either child-type
                 ' permission reuse this list.
@@ -375,20 +375,20 @@ Partial Public Class EnterPermissionDialog
             'Properties
             Case PermissionEntry.PermissionType.ReadSpecificProperty, PermissionEntry.PermissionType.WriteSpecificProperty
                 Me.SchemaPanel.Visibility = Windows.Visibility.Visible
-                Me.SchemaPrompLbl.Text = "Property: "
+                Me.SchemaPromptLbl.Text = "Property: "
                 ' Unlike classes, the list is queried each time this type is picked.
                 StartLoad(LoadType.Properties)
 
             'Validated writes
             Case PermissionEntry.PermissionType.SpecificValidatedWrite
                 Me.SchemaPanel.Visibility = Windows.Visibility.Visible
-                Me.SchemaPrompLbl.Text = "Validated write: "
+                Me.SchemaPromptLbl.Text = "Validated write: "
                 StartLoad(LoadType.ValidatedRights)
 
             'Extended rights
             Case PermissionEntry.PermissionType.SpecificExtendedRights
                 Me.SchemaPanel.Visibility = Windows.Visibility.Visible
-                Me.SchemaPrompLbl.Text = "Extended right: "
+                Me.SchemaPromptLbl.Text = "Extended right: "
                 StartLoad(LoadType.ExtendedRight)
 
             Case Else
