@@ -122,7 +122,7 @@ Public Class ExportResultsDialog
                 PermissionsInSeparateNodeChk.IsChecked = SelectedSettings.PermissionsInSeparateNode
                 IncludeHeadersChk.IsChecked = SelectedSettings.IncludeHeaders
 
-                Dim KeepSearching As Boolean
+                Dim ColumnFound As Boolean
 
                 ' Check column selections.
                 For Each Column In _Columns
@@ -130,21 +130,21 @@ Public Class ExportResultsDialog
                     ' Set to True only when this column's type is in the passed selection. So
                     ' columns missing from that list end up unticked, whatever their default
                     ' visibility. An empty selection unticks them all.
-                    KeepSearching = False
+                    ColumnFound = False
 
                     For Each SelectedColumn In SelectedSettings.SelectedColumns
 
                         If Column.Type = SelectedColumn Then
 
                             Column.IsChecked = True
-                            KeepSearching = True
+                            ColumnFound = True
                             Exit For
 
                         End If
 
                     Next
 
-                    If Not KeepSearching Then Column.IsChecked = False
+                    If Not ColumnFound Then Column.IsChecked = False
 
                 Next
 
