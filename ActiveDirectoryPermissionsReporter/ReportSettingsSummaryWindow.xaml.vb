@@ -64,7 +64,7 @@ Public Class ReportSettingsSummaryWindow
                 'Limit the depth of the report
                 If Me.Report.Settings.ExcludeChildrenAfterLevel = True Then
                     Me.MaxChildLimitBox.Text = Me.Report.Settings.ChildLevelLimit
-                    Me.ChilLevelRadio.IsChecked = True
+                    Me.ChildLevelRadio.IsChecked = True
                 ElseIf Me.Report.Settings.DoNotIncludeChildObjects = True Then
                     Me.NoChildrenRadio.IsChecked = True
                 Else
