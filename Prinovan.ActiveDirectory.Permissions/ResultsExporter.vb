@@ -207,9 +207,6 @@ Public Class ResultsExporter
                 sw.WriteLine("</tr>")
 
                 'Now write each record to the table
-                Dim LastObjectPath As String = String.Empty
-                Dim Colour As String = String.Empty
-
                 ResultsData.Results.Sort()
 
                 For i = 0 To ResultsData.Results.Count - 1
